@@ -1,0 +1,38 @@
+''' <summary>
+''' Off-screen buffer the size of the primary screen. Child controls draw into it at their
+''' form-relative bounds and copy from it when they paint.
+''' </summary>
+Public Class TForm : Inherits Form
+    Public gGx As Graphics
+    Public gBuf As Bitmap
+    Private prevpaint As Boolean = False
+    Public Property SuspendPaint() As Boolean
+        Get
+            Return prevpaint
+        End Get
+        Set(ByVal value As Boolean)
+            prevpaint = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' While SuspendPaint is true, both painting and background erasing are skipped.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        If prevpaint = False Then
+            MyBase.OnPaint(e)
+        End If
+    End Sub
+
+    Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
+        If prevpaint = False Then
+            MyBase.OnPaintBackground(e)
+        End If
+    End Sub
+
+    Public Sub New()
+        gBuf = New Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height)
+        gGx = Graphics.FromImage(gBuf)
+    End Sub
+
+End Class
