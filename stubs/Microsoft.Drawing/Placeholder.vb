@@ -1,0 +1,4 @@
+Namespace Microsoft.Drawing
+    Public Interface IImage
+    End Interface
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Microsoft.WindowsMobile.Gestures
+    Public Enum GestureKind
+        None
+    End Enum
+End Namespace

@@ -1,0 +1,2 @@
+/* placeholder */
+int aygshell_placeholder(void) { return 0; }

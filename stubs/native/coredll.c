@@ -1,0 +1,2 @@
+/* placeholder */
+int coredll_placeholder(void) { return 0; }

@@ -1,0 +1,2 @@
+/* placeholder */
+int gfmapi_placeholder(void) { return 0; }

@@ -1,0 +1,2 @@
+/* placeholder */
+int rdsapi2_placeholder(void) { return 0; }

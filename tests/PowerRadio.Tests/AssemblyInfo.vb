@@ -1,0 +1,2 @@
+' libgdiplus crashes when tests draw in parallel.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
