@@ -35,4 +35,15 @@ Public Class TForm : Inherits Form
         gGx = Graphics.FromImage(gBuf)
     End Sub
 
+    ''' <summary>
+    ''' Makes the buffer again at the primary screen's present size, after the screen has turned.
+    ''' The old buffer's content is dropped; the controls draw themselves into the new one.
+    ''' </summary>
+    Public Sub ReInit()
+        gGx.Dispose()
+        gBuf.Dispose()
+        gBuf = New Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height)
+        gGx = Graphics.FromImage(gBuf)
+    End Sub
+
 End Class

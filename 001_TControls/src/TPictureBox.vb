@@ -14,6 +14,8 @@ Partial Public Class TPictureBox : Inherits PictureBox
         BottomLeft
         BottomCenter
         BottomRight
+        Station
+        Frequency
     End Enum
 
 

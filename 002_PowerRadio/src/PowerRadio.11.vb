@@ -37,6 +37,59 @@ Partial Public Class PowerRadio
         End If
     End Sub
 
+    ''' <summary>
+    ''' One handler for the preset key's menu; the item is told by its text (CtxPreset_Popup turns
+    ''' "Lock Preset" into "lock/unlock preset"). A cut is pasted once, a copy any number of times.
+    ''' The presets reach PowerRadio.ini at power off (PresetsSave).
+    ''' </summary>
+    Private Sub CtxPreset_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        If fspending > 0 Then Exit Sub
+        Dim mi As MenuItem = sender
+        Dim c As Control = CType(mi.Parent, ContextMenu).SourceControl
+        ' The slot is found as in CtxPreset_Popup.
+        Dim n As String = Strings.Right(c.Name, c.Name.Length - 1)
+        If Strings.Right(n, 1) = "i" Then
+            n = Strings.Left(n, n.Length - 1)
+        End If
+        Dim btn As Int32 = Val(n)
+        Dim pt As Int32 = PresetBank * PresetButtonCount + btn
+
+        Select Case UCase(mi.Text)
+            Case "STORE STATION"
+                pTable.SetFrequency(pt, g_frequency)
+                pTable.SetStationName(pt, Trim(PSname.Text))
+                pTable.SetPI(pt, RdsPI)
+                pTable.SetAFlist(pt, AFtable)
+            Case "CLEAR PRESET"
+                pTable.ClearPreset(pt)
+            Case "RENAME"
+                ' Enter ends in TextBox_KeyPress, which takes a numeric Tag as the key number.
+                TextBox.Mask = Nothing
+                TextBox.SetText(pTable.GetStationName(pt))
+                TextBox.Tag = btn
+                TextboxShow(True)
+                Exit Sub
+            Case "LOCK PRESET", "UNLOCK PRESET"
+                pTable.SetLockedState(pt, Not pTable.GetLockedState(pt))
+            Case "CUT", "COPY"
+                PRclip = pTable(pt).Clone()
+                PRclipfunc = UCase(mi.Text)
+                If PRclipfunc = "CUT" Then pTable.ClearPreset(pt)
+            Case "PASTE", "INSERT"
+                ' Past the end of the table there is nothing to move aside.
+                If UCase(mi.Text) = "INSERT" And pt < pTable.Length Then
+                    pTable.Insert(pt, PRclip.Clone())
+                Else
+                    pTable(pt) = PRclip.Clone()
+                End If
+                If PRclipfunc = "CUT" Then PRclip = Nothing
+            Case "DELETE"
+                ' Delete shrinks the table, so a slot past its end is left alone.
+                If pt < pTable.Length Then pTable.Delete(pt)
+        End Select
+        PresetsShow()
+    End Sub
+
     Private Sub presetbanklbl_click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If fspending > 0 Then Exit Sub
         PresetBank += 1
@@ -120,7 +173,7 @@ Partial Public Class PowerRadio
         MyBase.New()
 
         app_path = System.IO.Path.GetDirectoryName( _
-        System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+        System.Reflection.Assembly.GetExecutingAssembly().Location)
         ' IsCooked is set only when the executable's folder is \WINDOWS.
         If UCase(app_path) = "\WINDOWS" Then IsCooked = True Else IsCooked = False
         Trace.WriteLine(Environment.GetFolderPath(Environment.SpecialFolder.Programs))

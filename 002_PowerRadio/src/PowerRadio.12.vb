@@ -221,7 +221,7 @@ Partial Public Class PowerRadio
                         ' a string.
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MUTE, 1)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MUTE, amute)
-                        Registry.SetValue(PRregkey, "Mute", amute, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mute", CStr(amute), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amute = 0, AudioMuteImg(2), AudioMuteImg(0)), Microsoft.Drawing.IImage)
 
                     Case 9
@@ -229,7 +229,7 @@ Partial Public Class PowerRadio
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("AudioMutei"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MUTE, 0)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MUTE, amute)
-                        Registry.SetValue(PRregkey, "Mute", amute, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mute", CStr(amute), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amute = 0, AudioMuteImg(2), AudioMuteImg(0)), Microsoft.Drawing.IImage)
 
                     Case 10
@@ -239,21 +239,21 @@ Partial Public Class PowerRadio
                         ' value counts as muted.
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MUTE, CInt(IIf(amute, 0, 1)))
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MUTE, amute)
-                        Registry.SetValue(PRregkey, "Mute", amute, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mute", CStr(amute), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amute = 0, AudioMuteImg(2), AudioMuteImg(0)), Microsoft.Drawing.IImage)
 
                     Case 11
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("AudioPathi"), TControls.TPictureBox)
                         apath = 1
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_AUDIOPATH, apath)
-                        Registry.SetValue(PRregkey, "AudioPath", apath, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "AudioPath", CStr(apath), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(apath = 0, AudioPathImg(2), AudioPathImg(0)), Microsoft.Drawing.IImage)
 
                     Case 12
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("AudioPathi"), TControls.TPictureBox)
                         apath = 0
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_AUDIOPATH, apath)
-                        Registry.SetValue(PRregkey, "AudioPath", apath, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "AudioPath", CStr(apath), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(apath = 0, AudioPathImg(2), AudioPathImg(0)), Microsoft.Drawing.IImage)
 
                     Case 13
@@ -262,49 +262,49 @@ Partial Public Class PowerRadio
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_AUDIOPATH, apath)
                         apath = CInt(IIf(apath = 0, 1, 0))
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_AUDIOPATH, apath)
-                        Registry.SetValue(PRregkey, "AudioPath", apath, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "AudioPath", CStr(apath), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(apath = 0, AudioPathImg(2), AudioPathImg(0)), Microsoft.Drawing.IImage)
 
                     Case 14
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Blendi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_STEREOBLEND, 0)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_STEREOBLEND, ablend)
-                        Registry.SetValue(PRregkey, "Blend", ablend, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Blend", CStr(ablend), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(ablend = 0, BlendImg(2), BlendImg(0)), Microsoft.Drawing.IImage)
 
                     Case 15
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Blendi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_STEREOBLEND, 1)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_STEREOBLEND, ablend)
-                        Registry.SetValue(PRregkey, "Blend", ablend, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Blend", CStr(ablend), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(ablend = 0, BlendImg(2), BlendImg(0)), Microsoft.Drawing.IImage)
 
                     Case 16
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Blendi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_STEREOBLEND, CInt(IIf(ablend = 0, 1, 0)))
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_STEREOBLEND, ablend)
-                        Registry.SetValue(PRregkey, "Blend", ablend, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Blend", CStr(ablend), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(ablend = 0, BlendImg(2), BlendImg(0)), Microsoft.Drawing.IImage)
 
                     Case 17
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Stereoi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MONO, 0)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MONO, amono)
-                        Registry.SetValue(PRregkey, "Mono", amono, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mono", CStr(amono), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amono = 0, StereoImg(0), StereoImg(2)), Microsoft.Drawing.IImage)
 
                     Case 18
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Stereoi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MONO, 1)
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MONO, amono)
-                        Registry.SetValue(PRregkey, "Mono", amono, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mono", CStr(amono), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amono = 0, StereoImg(0), StereoImg(2)), Microsoft.Drawing.IImage)
 
                     Case 19
                         Dim pb As TControls.TPictureBox = CType(Me.FindControl("Stereoi"), TControls.TPictureBox)
                         ret = mPowerRadio.FMSetProp(hFM, FMPropID.FMPROP_MONO, CInt(IIf(amono = 0, 1, 0)))
                         ret = mPowerRadio.FMGetProp(hFM, FMPropID.FMPROP_MONO, amono)
-                        Registry.SetValue(PRregkey, "Mono", amono, RegistryValueKind.String)
+                        Registry.SetValue(PRregkey, "Mono", CStr(amono), RegistryValueKind.String)
                         pb.IImage2 = CType(IIf(amono = 0, StereoImg(0), StereoImg(2)), Microsoft.Drawing.IImage)
 
                     Case 20
@@ -315,7 +315,7 @@ Partial Public Class PowerRadio
                     Case Else
                         ' select preset
                         Dim i_preset As Integer = CType(flgs, Integer) - 21 - 1
-                        Dim pPreset As Preset = pTable.Item(i_preset)
+                        Dim pPreset As Preset = pTable(i_preset)
                         If pPreset IsNot Nothing Then
                             PresetUpdOnCallback = True
                             g_frequency = pPreset.Frequency
@@ -370,7 +370,7 @@ Partial Public Class PowerRadio
         While TControls.TPlatform.WaitForSingleObject(m_evtQuit, 0) <> 0
             If TControls.TPlatform.WaitForSingleObject(hReceive, 100) = 0 Then
                 ' A fresh 1024-byte buffer is made for each message.
-                Dim p_msg As New TControls.PowerBroadcast(1024)
+                Dim p_msg As New POWER_BROADCAST(1024)
 
                 ' Read the message from the queue.
                 TControls.TPlatform.ReadMsgQueue( _

@@ -75,7 +75,7 @@ Partial Public Class PowerRadio
 
         ' Control names carry one extra trailing character, so several controls share one case. An
         ' empty name makes Left throw.
-        ctlName = Left(t.Name, t.Name.Length - 1)                                ' remove last character of name
+        ctlName = Strings.Left(t.Name, t.Name.Length - 1)                                ' remove last character of name
 
         Select Case ctlName
 
@@ -151,7 +151,7 @@ Partial Public Class PowerRadio
         Dim t As TPictureBox = sender
         Dim ctlName As String
 
-        ctlName = Left(t.Name, t.Name.Length - 1)                                ' remove last character of name
+        ctlName = Strings.Left(t.Name, t.Name.Length - 1)                                ' remove last character of name
 
 
         Select Case ctlName
@@ -170,7 +170,7 @@ Partial Public Class PowerRadio
                 ret = mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_AUDIOPATH, apath)
                 t.IImage2 = IIf(apath = 0, AudioPathImg(2), AudioPathImg(0))
                 ' Settings are written as strings under the PowerRadio key.
-                Registry.SetValue(PRregkey, "AudioPath", apath, RegistryValueKind.String)
+                Registry.SetValue(PRregkey, "AudioPath", CStr(apath), RegistryValueKind.String)
 
             Case "AudioMute"
                 ' Mute, blend and mono set the inverse of the cached value and then read it back.
@@ -178,7 +178,7 @@ Partial Public Class PowerRadio
                 ret = mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_MUTE, IIf(amute = 0, 1, 0))
                 ret = mPowerRadio.FMGetProp(hFM, mPowerRadio.FMPropID.FMPROP_MUTE, amute)
                 t.IImage2 = IIf(amute = 0, AudioMuteImg(2), AudioMuteImg(0))
-                Registry.SetValue(PRregkey, "Mute", amute, RegistryValueKind.String)
+                Registry.SetValue(PRregkey, "Mute", CStr(amute), RegistryValueKind.String)
 
             Case "fSearchBack"
 
@@ -222,13 +222,13 @@ Partial Public Class PowerRadio
                 ret = mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_STEREOBLEND, IIf(ablend = 0, 1, 0))
                 ret = mPowerRadio.FMGetProp(hFM, mPowerRadio.FMPropID.FMPROP_STEREOBLEND, ablend)
                 t.IImage2 = IIf(ablend = 0, BlendImg(2), BlendImg(0))
-                Registry.SetValue(PRregkey, "Blend", ablend, RegistryValueKind.String)
+                Registry.SetValue(PRregkey, "Blend", CStr(ablend), RegistryValueKind.String)
 
             Case "Stereo"
                 ret = mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_MONO, IIf(amono = 0, 1, 0))
                 ret = mPowerRadio.FMGetProp(hFM, mPowerRadio.FMPropID.FMPROP_MONO, amono)
                 t.IImage2 = IIf(amono = 0, StereoImg(0), StereoImg(2))
-                Registry.SetValue(PRregkey, "Mono", amono, RegistryValueKind.String)
+                Registry.SetValue(PRregkey, "Mono", CStr(amono), RegistryValueKind.String)
 
         End Select
 
@@ -246,14 +246,14 @@ Partial Public Class PowerRadio
 
         ' Drop the first character of the name and any trailing "i", leaving the button number.
         ' For example "x12i" gives 12.
-        CtlName = Right(cm.SourceControl.Name, cm.SourceControl.Name.Length - 1)
-        If Right(CtlName, 1) = "i" Then
-            CtlName = Left(CtlName, CtlName.Length - 1)
+        CtlName = Strings.Right(cm.SourceControl.Name, cm.SourceControl.Name.Length - 1)
+        If Strings.Right(CtlName, 1) = "i" Then
+            CtlName = Strings.Left(CtlName, CtlName.Length - 1)
         End If
         i1 = Val(CtlName)
         ' For example, bank 2 with 15 buttons per bank and button 4 gives 2 * 15 + 4 = 34.
         idx2 = (PresetBank * PresetButtonCount) + i1                            ' determine idx into pTable
-        p = pTable.Item(idx2)                                                   ' get preset obect passed to ctxmenu
+        p = pTable(idx2)                                                   ' get preset obect passed to ctxmenu
         ' Every link whose display name matches the menu text is started, so duplicate names
         ' launch more than one process.
         For Each pc In p.Links

@@ -376,15 +376,15 @@ Partial Public Class PowerRadio
         Select Case g_Band
             ' Exactly one band item is checked. A band value outside these three leaves the items
             ' as they were.
-            Case mPowerRadio.FMBand.CCIR
+            Case mPowerRadio.FMRadioBand.FMBAND_CCIR
                 CtxMenu_SetBandCCIR.Checked = True
                 CtxMenu_SetBandJPN.Checked = False
                 CtxMenu_SetBandWIDEJPN.Checked = False
-            Case mPowerRadio.FMBand.JAPAN
+            Case mPowerRadio.FMRadioBand.FMBAND_JAPAN
                 CtxMenu_SetBandJPN.Checked = True
                 CtxMenu_SetBandCCIR.Checked = False
                 CtxMenu_SetBandWIDEJPN.Checked = False
-            Case mPowerRadio.FMBand.JAPANWIDE
+            Case mPowerRadio.FMRadioBand.FMBAND_WIDEJPN
                 CtxMenu_SetBandWIDEJPN.Checked = True
                 CtxMenu_SetBandJPN.Checked = False
                 CtxMenu_SetBandCCIR.Checked = False
@@ -437,7 +437,7 @@ Partial Public Class PowerRadio
         If width = 0 And height = 0 Then
             'no width/height provided, use the scalefactor if value and if settings allow it
             If ScaleFactor = 1 Or Not ScaleImages Then Return bmp
-            bmpn = New Bitmap(bmp.Width * ScaleFactor, bmp.Height * ScaleFactor)
+            bmpn = New Bitmap(CInt(bmp.Width * ScaleFactor), CInt(bmp.Height * ScaleFactor))
         Else
             'create an empty bmp with given width/height
             bmpn = New Bitmap(width, height)

@@ -68,6 +68,18 @@ Partial Public Class PowerRadio
         count
     End Enum
 
+    ''' <summary>
+    ''' The coltable slots (named by AppColors) that the RDS indicators use.
+    ''' </summary>
+    Enum PowerRadioColorTableIndex
+        RDSnormal = AppColors.DatapanelIndicatorColor
+        RDSowner = AppColors.DatapanelIndicatorHighlightColor
+        RDStraffic = AppColors.DatapanelTAHighlightColor
+        Scanning = AppColors.DatapanelStationnameHighlightColor
+        RDSownerPS = AppColors.DatapanelStationnameHighlightColor
+        EONavail = AppColors.DatapanelTPEonColor
+    End Enum
+
     Enum AppFonts
         DatapanelIndicatorFont
         DatapanelFrequencyFont
@@ -187,6 +199,16 @@ Partial Public Class PowerRadio
                 If PresetBank < 0 Then PresetBank = PresetBanksCount - 1
         End Select
         PresetsShow()
+    End Sub
+
+    ''' <summary>
+    ''' Comes after the release's own MouseUp (preset_MouseUp has already skipped tuning), so a
+    ''' gesture that did not end on a preset key does not keep the next tap from tuning.
+    ''' </summary>
+    Private Sub GestureRecognizer_End(ByVal sender As Object, ByVal e As Microsoft.WindowsMobile.Gestures.GestureEventArgs) Handles GestureRecognizer.End
+        GesturePointBeg = New Point(0, 0)
+        GesturePointEnd = New Point(0, 0)
+        GestureKind = 0
     End Sub
 
 #End Region

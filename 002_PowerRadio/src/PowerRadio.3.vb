@@ -138,10 +138,10 @@ Partial Public Class PowerRadio : Inherits TForm
                         SetValue(PRregkey, "Frequency", sf, RegistryValueKind.String)
                         SetValue(PRregkey, "RdsTextMessage", "", RegistryValueKind.String)
                         SetValue(PRregkey, "StationName", "", RegistryValueKind.String)
-                        SetValue(PRregkey, "AudioPath", apath, RegistryValueKind.String)
-                        SetValue(PRregkey, "Mono", amono, RegistryValueKind.String)
-                        SetValue(PRregkey, "Mute", amute, RegistryValueKind.String)
-                        SetValue(PRregkey, "Blend", ablend, RegistryValueKind.String)
+                        SetValue(PRregkey, "AudioPath", CStr(apath), RegistryValueKind.String)
+                        SetValue(PRregkey, "Mono", CStr(amono), RegistryValueKind.String)
+                        SetValue(PRregkey, "Mute", CStr(amute), RegistryValueKind.String)
+                        SetValue(PRregkey, "Blend", CStr(ablend), RegistryValueKind.String)
                         ' Runs after all values are written so the script reads the new state.
                         RunRdsScript()
                     End If

@@ -86,6 +86,8 @@ Partial Public Class PowerRadio
 
         ' The form is closed first and the message loop is ended after it, so the close runs
         ' before the application exits.
+        ' Lets PowerRadio_Closing close the form instead of calling PRexit again.
+        Me.Tag = "close"
         Me.Close()
         Application.Exit()
     End Sub
@@ -389,6 +391,8 @@ Partial Public Class PowerRadio
             ablend = 0
             amono = 0
             g_MinSeekRSSI = 22
+            ' The RSSI bars divide by MaxRSSI before a saved value is read.
+            MaxRSSI = 1
             g_TuneStep = 100
             PresetBanksCount = 1
             ScanWaitTimeout = 5
@@ -412,7 +416,7 @@ Partial Public Class PowerRadio
                 xx(0) = UCase(xx(0))
 
                 If (init) Then
-                    If (Left(xx(0), 6) = "PRESET") Then
+                    If (Strings.Left(xx(0), 6) = "PRESET") Then
                         Dim params(1) As String
                         Dim pindex As Int32
                         Dim af As Int32
@@ -423,7 +427,7 @@ Partial Public Class PowerRadio
 
                         ' Preset keys are 1-based in the file. For example, "PRESET12" goes to
                         ' table index 11.
-                        pindex = Right(xx(0), xx(0).Length - 6) - 1
+                        pindex = Strings.Right(xx(0), xx(0).Length - 6) - 1
 
                         ' Entries below 76000 kHz keep no frequency and no name. The locked flag,
                         ' PI and AF list are still applied.

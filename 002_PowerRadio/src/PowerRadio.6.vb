@@ -27,7 +27,7 @@ Partial Public Class PowerRadio
 		Dim presetItem As Preset
 		' With no presets, no Preset lines are written, but the settings below are still saved.
 		If pTable.Count > 0 Then
-			For Each presetItem In pTable.pTableL
+			For Each presetItem In pTable.n
 				' Empty slots are skipped, so preset numbers in the file can have gaps. The key is
 				' Index + 1, so slot 0 is saved as Preset1.
 				If Not presetItem Is Nothing Then
@@ -332,13 +332,13 @@ Partial Public Class PowerRadio
 				' and BGbmpL at 320x240.
 				If screenRes.Height > System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width Then
 					'Portrait
-					BGbmpP = ImageScale(New Bitmap(imgpath + BgImgName), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height)
-					BGbmpL = ImageScale(New Bitmap(imgpath + BgImgName), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width)
+					BGbmpP = ImageScale(New Bitmap(IO.File.OpenRead(imgpath + BgImgName)), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height)
+					BGbmpL = ImageScale(New Bitmap(IO.File.OpenRead(imgpath + BgImgName)), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width)
 					PRbackground.Image = BGbmpP
 				Else
 					'Landscape
-					BGbmpP = ImageScale(New Bitmap(imgpath + BgImgName), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width)
-					BGbmpL = ImageScale(New Bitmap(imgpath + BgImgName), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height)
+					BGbmpP = ImageScale(New Bitmap(IO.File.OpenRead(imgpath + BgImgName)), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width)
+					BGbmpL = ImageScale(New Bitmap(IO.File.OpenRead(imgpath + BgImgName)), System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width, System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height)
 					PRbackground.Image = BGbmpL
 				End If
 

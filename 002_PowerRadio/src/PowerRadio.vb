@@ -194,6 +194,17 @@ Partial Public Class PowerRadio
     Private ShowStationIcons As Integer
     Private ShowBattInfo As Integer
     Private ScanAFcount As Integer
+    ' AF scan (ScanAF): the AF list copy, its index, the call kind (0 auto, 1 menu), the tuned
+    ' frequency, RSSI and mute to come back to, and {frequency, RSSI} per tuned alternative.
+    Private AFtmp() As Integer
+    Private AFtempidx As Integer
+    Private AFmaxidx As Integer
+    Private AForigprop As Integer
+    Private AForigpropRSSI As Integer
+    Private AForigpropMute As Integer
+    Private AFdata As ArrayList
+    ' Band scan (ScanBand): the preset slot the next station found goes to.
+    Private f As Integer
     Private arrVolBars() As Integer
     Private arrRssiBars() As Integer
     Private lastPreset As Integer

@@ -21,7 +21,7 @@ Public Class POWER_BROADCAST
     ''' <summary>
     ''' Type of Event
     ''' </summary>
-    Public ReadOnly Property Message() As mPowerRadio.PowerEventType
+    Public ReadOnly Property Message() As TControls.TPlatform.PowerEventType
         Get
             ' Layout: event type at offset 0, flags at 4, status length at 8, status data from
             ' 12. Each Int32 is read little-endian.
@@ -32,7 +32,7 @@ Public Class POWER_BROADCAST
     ''' <summary>
     ''' Power state flags
     ''' </summary>
-    Public ReadOnly Property Flags() As mPowerRadio.PowerState
+    Public ReadOnly Property Flags() As TControls.TPlatform.PowerState
         Get
             Return BitConverter.ToInt32(m_data, 4)
         End Get

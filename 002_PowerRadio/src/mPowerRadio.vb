@@ -147,6 +147,36 @@ Public Module mPowerRadio
 		count = 3
 	End Enum
 
+	''' <summary>
+	''' Reasons the RDS library passes to the callback (RDS data named with the group that brings
+	''' it). 80 to 84 and 89 are frequency changes; only on 81 does a band scan wait for the name.
+	''' </summary>
+	Public Enum PRCallbackReason
+		ProgRefAvail = 20 'PI, PTY, TP (every group)
+		RdsPSready = 21 'station name (0A/0B)
+		RdsAFlistAvail = 22 'AF list (0A)
+		TAavail = 23 'TA (0A/0B)
+		MSavail = 24 'music/speech (0A/0B)
+		RdsDAavail = 25 'DI flags (0A/0B)
+		ECCavail = 26 'ECC and language (1A)
+		RdsTXTready = 27 'radio text (2A)
+		ODAappIDavail = 28 'open data application (3A)
+		ClkTimeAvail = 29 'clock time (4A)
+		TMCavail = 30 'TMC (8A)
+		EONavail = 31 'other networks (14A)
+		EONpsListAvail = 32 'other network's name (14A)
+		EONafListAvail = 33 'other network's AF list (14A)
+		EONprogListAvail = 34 'other network's programme data (14A)
+		FreqTuned = 80 'tune done
+		FreqChanged = 81 'seek found a station
+		FreqChangedWithFail = 82 'seek reached the band's end without one, frequency unchanged
+		FreqRefused = 83 'tune refused (out of band), frequency unchanged
+		FreqChangedAF = 84 'the decoder moved to an alternative frequency
+		FreqRefresh = 89 'the program's own redraw after loading or resume
+		DbgMsgReady = 90 'debug message ready (RdsGetDbgMsg)
+		LogLineReady = 91 'log line ready
+	End Enum
+
 	<System.Runtime.InteropServices.DllImport("GFMAPI.dll", ExactSpelling:=True, SetLastError:=True)> _
 	Public Function FMGetNumDevs() As Integer
 	End Function

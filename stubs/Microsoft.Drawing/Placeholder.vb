@@ -1,4 +1,0 @@
-Namespace Microsoft.Drawing
-    Public Interface IImage
-    End Interface
-End Namespace

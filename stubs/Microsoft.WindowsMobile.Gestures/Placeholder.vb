@@ -1,5 +1,0 @@
-Namespace Microsoft.WindowsMobile.Gestures
-    Public Enum GestureKind
-        None
-    End Enum
-End Namespace
