@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
 # Builds everything and runs the tests on a 480x800 Xvfb screen, with Mono's registry in a
-# temporary folder; prints "N passed, N failed" and keeps dotnet test's exit code.
+# temporary folder (and the OS stand-in's state in another); prints "N passed, N failed" and keeps dotnet test's exit code.
 cd "$(dirname "$0")/.."
 results=$(mktemp -d)
-export MONO_REGISTRY_PATH=$(mktemp -d) MONO_IOMAP=all
+export MONO_REGISTRY_PATH=$(mktemp -d) COREDLL_STATE=$(mktemp -d) MONO_IOMAP=all
 xvfb-run -a -s "-noreset -screen 0 480x800x24" dotnet test tests/PowerRadio.Tests \
     --logger "trx;LogFileName=$results/results.trx" "$@"
 rc=$?
