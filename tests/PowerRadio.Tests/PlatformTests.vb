@@ -51,14 +51,14 @@ Public Class PlatformTests
 
             Notify(r, 0, 2)
             Assert.NotEqual(mute, r.Field("amute"))
-            Notify(r, 0, 3)
-            Assert.Equal(1, r.Field("apath"))
             Notify(r, 0, 12) ' speaker
             Assert.Equal(0, r.Field("apath"))
+            Notify(r, 0, 3)
+            Assert.Equal(1, r.Field("apath"))
 
             r.SetField("fspending", 1)
-            Notify(r, 0, 11)
-            Assert.Equal(0, r.Field("apath"))
+            Notify(r, 0, 12)
+            Assert.Equal(1, r.Field("apath"))
             r.SetField("fspending", 0)
         End Using
     End Sub
