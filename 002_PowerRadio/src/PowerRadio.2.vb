@@ -245,7 +245,7 @@ Partial Public Class PowerRadio
         tmr2.Enabled = True
     End Sub
     ''' <summary>
-    ''' Only the "OnRdsDataChange" value is deleted. All other values under the key are kept. If the
+    ''' Every value under the key is deleted except "OnRdsDataChange" and the LOG* values. If the
     ''' key does not exist, nothing happens.
     ''' </summary>
     Sub RegistryClear()
@@ -261,7 +261,7 @@ Partial Public Class PowerRadio
             valueName = keyHandle.GetValueNames()
             For i = 0 To valueName.Length - 1
                 delVal = True
-                If valueName(i) <> "OnRdsDataChange" Then delVal = False
+                If valueName(i) = "OnRdsDataChange" Then delVal = False
                 If UCase(Strings.Left(valueName(i), 3)) = "LOG" Then delVal = False
                 If delVal Then keyHandle.DeleteValue(valueName(i))
             Next

@@ -84,11 +84,10 @@ Partial Public Class PowerRadio
             End Try
         End If
 
-        ' The form is closed first and the message loop is ended after it, so the close runs
-        ' before the application exits.
         ' Lets PowerRadio_Closing close the form instead of calling PRexit again.
         Me.Tag = "close"
-        Me.Close()
+        ' Not Me.Close(): Mono raises no Closing for a Close made inside Closing (ExitOption 2's
+        ' RdsExit was skipped); Application.Exit closes the form through PowerRadio_Closing.
         Application.Exit()
     End Sub
 
