@@ -189,6 +189,7 @@ Partial Public Class PowerRadio
         ' A negative TA volume is shown as OFF.
         Ctxmenu_TAvolume.Text = "TA volume (" & IIf(TAsetVolume < 0, "OFF", TAsetVolume) & ")"
         Ctxmenu_Extras.MenuItems.Add(Ctxmenu_TAvolume)
+        Ctxmenu_Extras.MenuItems.Add(Ctxmenu_ExitOption)
 
         'enable configuration of headset button presses
         Ctxmenu_HeadsetbuttonDoubleAction.Text = "Headsetbutton double tap"

@@ -654,6 +654,7 @@ Partial Public Class PowerRadio
         Me.Ctxmenu_SquelchLevel.Text = "Squelch Level (" & IIf(SquelchLevel = 0, "OFF", SquelchLevel) & ")"
         Me.Ctxmenu_AutoScanAFLevel.Text = "Autoscan AF Level (" & IIf(AutoScanAFLevel = 0, "OFF", AutoScanAFLevel) & ")"
         Me.Ctxmenu_TAvolume.Text = "TA volume (" & IIf(TAsetVolume < 0, "OFF", TAsetVolume) & ")"
+        Me.Ctxmenu_ExitOption.Text = CTXSETEXITOPTION & " (" & ExitOption & ")"
 
         If (g_TuneStep = 50) Then
             CtxMenu_TuningStep50.Checked = True
