@@ -72,7 +72,9 @@ Partial Public Class PowerRadio
             Case "LOCK PRESET", "UNLOCK PRESET"
                 pTable.SetLockedState(pt, Not pTable.GetLockedState(pt))
             Case "CUT", "COPY"
-                PRclip = pTable(pt).Clone()
+                ' An empty key leaves an empty clip.
+                PRclip = pTable(pt)
+                If PRclip IsNot Nothing Then PRclip = PRclip.Clone()
                 PRclipfunc = UCase(mi.Text)
                 If PRclipfunc = "CUT" Then pTable.ClearPreset(pt)
             Case "PASTE", "INSERT"
