@@ -437,6 +437,8 @@ Partial Public Class PowerRadio
                 Application.Exit()
 
         End Select
+        ' The phone's shell gives the form the screen's width; a desktop keeps the designer's.
+        Me.ClientSize = New Size(w, Me.ClientSize.Height)
 
     End Sub
 

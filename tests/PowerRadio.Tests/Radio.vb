@@ -21,6 +21,18 @@ Public Class Radio
         Next
         If ini IsNot Nothing Then IO.File.WriteAllText(IniFile, ini)
         Dialogs.Answer(answers)
+        ' The tuner is found closed, as after the last power off, whatever the test before left.
+        PowerRadio.mPowerRadio.RdsExit()
+        ' And the device is on, as when the radio is started by hand.
+        TControls.TPlatform.SetSystemPowerState(Nothing, &H10000, 0)
+        ' And no power or button message left for the radio of the test before waits in its queue.
+        Dim opts As New TControls.TPlatform.MSGQUEUEOPTIONS
+        opts.Initialize()
+        opts.bReadAccess = True
+        Dim q As Integer = TControls.TPlatform.CreateMsgQueue("PowerRadioQueue", opts)
+        Dim buf(1023) As Byte, n As Integer, flags As Integer
+        Do While TControls.TPlatform.ReadMsgQueue(q, buf, buf.Length, n, 0, flags)
+        Loop
         Form = New PowerRadio.PowerRadio
         Form.Show()
         Pump(1500)
@@ -82,9 +94,16 @@ Public Class Radio
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Form.IsDisposed Then
+            ' PRexit does nothing while a scan is pending; the test may have left one.
+            SetField("fspending", 0)
             Run("PRexit")
             Pump(200)
-            Form.Dispose()
         End If
+        ' Here the process goes on after a power off: its timers are stopped as its end would
+        ' (a suspend the form had still to send would reach the next test's radio).
+        For Each t As String In {"_tmr", "_tmr2", "_tmrp"}
+            If Field(t) IsNot Nothing Then CType(Field(t), Timer).Dispose()
+        Next
+        Form.Dispose()
     End Sub
 End Class
