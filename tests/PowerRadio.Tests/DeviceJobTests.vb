@@ -22,11 +22,6 @@ Public Class DeviceJobTests
         IO.Directory.Delete(state, True)
     End Sub
 
-    Shared Function Prop(ByVal r As Radio, ByVal id As FMPropID) As Integer
-        Dim v As Integer = -1
-        If FMGetProp(r.Field("hFM"), id, v) <> 0 Then Return -1
-        Return v
-    End Function
 
     ''' <summary>
     ''' Opens the wake-up timer's text box from its menu, types text and presses Enter.
@@ -66,7 +61,7 @@ Public Class DeviceJobTests
     <Fact>
     Public Sub HelpScreenRestoredVolumeAndHeadsetActionMenus()
         Using r As New Radio(Welle & "RestoreVolume=1" & vbLf & "Volume=40" & vbLf & "HeadsetbuttonLongTap=13" & vbLf)
-            Assert.Equal(40, Prop(r, FMPropID.FMPROP_VOLUME))
+            Assert.Equal(40, r.Prop(FMPropID.FMPROP_VOLUME))
             Dim longMenu As MenuItem = r.Field("Ctxmenu_HeadsetbuttonLongAction")
             Assert.Equal({"Audio Path Toggle"}, From m As MenuItem In longMenu.MenuItems Where m.Checked Select m.Text)
 
@@ -93,7 +88,7 @@ Public Class DeviceJobTests
         Using r As New Radio("Preset1=88600 | WELLE 88 | 0 | 0" & vbLf & "Preset2=97400 | INFO 974 | 0 | 0" & vbLf &
                              "Preset3=100300 | KLASSIK | 0 | 0" & vbLf & "Frequency=97400" & vbLf)
             Dim press = Sub(code As Integer) r.Run("PowerNotify", CType(0, TControls.TPlatform.PowerEventType), CType(code, TControls.TPlatform.PowerState))
-            Dim tuned = Function(f As Integer) Radio.WaitFor(Function() r.Field("g_frequency") = f And Prop(r, FMPropID.FMPROP_FREQUENCY) = f And Not r.Field("fmpending"))
+            Dim tuned = Function(f As Integer) Radio.WaitFor(Function() r.Field("g_frequency") = f And r.Prop(FMPropID.FMPROP_FREQUENCY) = f And Not r.Field("fmpending"))
             press(5)
             Assert.True(tuned(100300))
             press(4)
@@ -108,15 +103,15 @@ Public Class DeviceJobTests
             For Each code As Integer In {8, 15, 18}
                 press(code)
             Next
-            Assert.Equal({1, 1, 1}, {Prop(r, FMPropID.FMPROP_MUTE), Prop(r, FMPropID.FMPROP_STEREOBLEND), Prop(r, FMPropID.FMPROP_MONO)})
+            Assert.Equal({1, 1, 1}, {r.Prop(FMPropID.FMPROP_MUTE), r.Prop(FMPropID.FMPROP_STEREOBLEND), r.Prop(FMPropID.FMPROP_MONO)})
             Assert.Equal({"1", "1", "1"}, {Registry.GetValue(Key, "Mute", ""), Registry.GetValue(Key, "Blend", ""), Registry.GetValue(Key, "Mono", "")})
             For Each code As Integer In {9, 16, 19}
                 press(code)
             Next
-            Assert.Equal({0, 0, 0}, {Prop(r, FMPropID.FMPROP_MUTE), Prop(r, FMPropID.FMPROP_STEREOBLEND), Prop(r, FMPropID.FMPROP_MONO)})
-            Dim path As Integer = Prop(r, FMPropID.FMPROP_AUDIOPATH)
+            Assert.Equal({0, 0, 0}, {r.Prop(FMPropID.FMPROP_MUTE), r.Prop(FMPropID.FMPROP_STEREOBLEND), r.Prop(FMPropID.FMPROP_MONO)})
+            Dim path As Integer = r.Prop(FMPropID.FMPROP_AUDIOPATH)
             press(13)
-            Assert.Equal(1 - path, Prop(r, FMPropID.FMPROP_AUDIOPATH))
+            Assert.Equal(1 - path, r.Prop(FMPropID.FMPROP_AUDIOPATH))
             Assert.Equal(CStr(1 - path), Registry.GetValue(Key, "AudioPath", ""))
 
             press(20) ' power off
@@ -180,7 +175,7 @@ Public Class DeviceJobTests
                 Assert.True(Radio.WaitFor(Function() "WELLE 88".Equals(Registry.GetValue(Key, "StationName", Nothing)) AndAlso
                                                      Registry.GetValue(Key, "RdsTextMessage", "") <> ""))
                 Assert.Equal("88.60", Registry.GetValue(Key, "Frequency", Nothing))
-                Assert.Equal({"1", CStr(Prop(r, FMPropID.FMPROP_AUDIOPATH)), CStr(Prop(r, FMPropID.FMPROP_MUTE)), CStr(Prop(r, FMPropID.FMPROP_STEREOBLEND))},
+                Assert.Equal({"1", CStr(r.Prop(FMPropID.FMPROP_AUDIOPATH)), CStr(r.Prop(FMPropID.FMPROP_MUTE)), CStr(r.Prop(FMPropID.FMPROP_STEREOBLEND))},
                              From n In {"Mono", "AudioPath", "Mute", "Blend"} Select Registry.GetValue(Key, n, Nothing))
                 Assert.IsType(Of Integer)(Registry.GetValue(Key, "hMsgQ", Nothing))
                 ' frequency, name, text: the script ran for each.

@@ -50,6 +50,15 @@ Public Class Radio
         Return GetType(PowerRadio.PowerRadio).GetMethod(name, Flags).Invoke(Form, args)
     End Function
 
+    ''' <summary>
+    ''' A property of the tuner the radio opened, as FMGetProp answers it.
+    ''' </summary>
+    Public Function Prop(ByVal id As PowerRadio.mPowerRadio.FMPropID) As Integer
+        Dim v As Integer
+        PowerRadio.mPowerRadio.FMGetProp(Field("hFM"), id, v)
+        Return v
+    End Function
+
     Public Function Ctl(ByVal name As String) As Control
         Return Run("FindControl", name)
     End Function

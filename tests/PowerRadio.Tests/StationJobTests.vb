@@ -6,11 +6,6 @@ Imports PowerRadio
 Public Class StationJobTests
     Const P1 As String = "Preset1=100300 | KLASSIK | 0 | 0" & vbLf
 
-    Shared Function Prop(ByVal r As Radio, ByVal id As FMPropID) As Integer
-        Dim v As Integer
-        FMGetProp(r.Field("hFM"), id, v)
-        Return v
-    End Function
 
     Shared Sub Click(ByVal r As Radio, ByVal menu As String)
         r.Field(menu).PerformClick()
@@ -60,8 +55,8 @@ Public Class StationJobTests
                     Assert.True(Radio.WaitFor(Function() r.Field("fspending") = 0, 20000))
                     Assert.Equal({"88600 WELLE 88", "99950 ZWEI", "101000 ", "-"}, Names(r, 4))
                     Assert.Equal("ZWEI", CObj(r.Ctl("p1i")).Text2)
-                    Assert.True(Radio.WaitFor(Function() Prop(r, FMPropID.FMPROP_FREQUENCY) = 88600))
-                    Assert.Equal(0, Prop(r, FMPropID.FMPROP_MUTE))
+                    Assert.True(Radio.WaitFor(Function() r.Prop(FMPropID.FMPROP_FREQUENCY) = 88600))
+                    Assert.Equal(0, r.Prop(FMPropID.FMPROP_MUTE))
                     Assert.Same(r.Field("CtxMenu"), r.Field("omenu").ContextMenu)
                     Dim ini As String() = IO.File.ReadAllLines(Radio.IniFile)
                     Assert.Equal({"Preset1=88600 | WELLE 88 | 0 | 0", "Preset2=99950 | ZWEI | 0 | 0", "Preset3=101000 |  | 0 | 0", "AudioPath=1"}, ini.Take(4))
@@ -109,7 +104,7 @@ Public Class StationJobTests
                     ' TP, TA (and its volume), music, DI stereo and dynamic PTY, TMC, AF; EON with TP.
                     Assert.Equal({col(2), col(3), col(2), col(2), col(1), col(1), col(2), col(2), col(2)},
                         {"TP", "TA", "MS", "DIstereo", "DIart", "DIcompressed", "DIdynPTY", "TMCavail", "AF"}.Select(c))
-                    Assert.Equal(30, Prop(r, FMPropID.FMPROP_VOLUME))
+                    Assert.Equal(30, r.Prop(FMPropID.FMPROP_VOLUME))
 
                     Click(r, "_CtxMenu_SyncRdsDateTime")
                     Assert.True(r.Field("_CtxMenu_SyncRdsDateTime").Checked)
@@ -136,8 +131,8 @@ Public Class StationJobTests
             Assert.Equal({"91.30", "95.80", "102.10", "choose best"}, af.MenuItems.Cast(Of MenuItem).Select(Function(i) i.Text))
             SubItem(af, "choose best").PerformClick()
             Assert.True(Radio.WaitFor(Function() r.Field("fspending") = 0 AndAlso r.Field("g_frequency") = 95800))
-            Assert.Equal(95800, Prop(r, FMPropID.FMPROP_FREQUENCY))
-            Assert.Equal(0, Prop(r, FMPropID.FMPROP_MUTE))
+            Assert.Equal(95800, r.Prop(FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(0, r.Prop(FMPropID.FMPROP_MUTE))
 
             ' A listed one is tuned; below the autoscan level the AF scan starts itself.
             Assert.True(Radio.WaitFor(Function() af.Enabled))
@@ -180,7 +175,7 @@ Public Class StationJobTests
     Public Sub BandAndTuningStepMenusSetTheTuner()
         Using r As New Radio(P1 & "Frequency=95800" & vbLf)
             Click(r, "_CtxMenu_SetBandJPN")
-            Assert.Equal(1, Prop(r, FMPropID.FMPROP_BAND))
+            Assert.Equal(1, r.Prop(FMPropID.FMPROP_BAND))
             Assert.True(r.Field("_CtxMenu_SetBandJPN").Checked And Not r.Field("_CtxMenu_SetBandCCIR").Checked)
             ' 95.8 is above the Japanese band: the tuner moves to its bottom.
             Assert.True(Radio.WaitFor(Function() r.Ctl("frequency").Text = "76.00"))
@@ -188,10 +183,10 @@ Public Class StationJobTests
             Click(r, "_CtxMenu_TuningStep50")
             Assert.True(r.Field("_CtxMenu_TuningStep50").Checked And Not r.Field("_CtxMenu_TuningStep100").Checked)
             r.Tap("fUpi")
-            Assert.True(Radio.WaitFor(Function() Prop(r, FMPropID.FMPROP_FREQUENCY) = 76050))
+            Assert.True(Radio.WaitFor(Function() r.Prop(FMPropID.FMPROP_FREQUENCY) = 76050))
 
             Click(r, "_CtxMenu_SetBandWIDEJPN")
-            Assert.Equal(2, Prop(r, FMPropID.FMPROP_BAND))
+            Assert.Equal(2, r.Prop(FMPropID.FMPROP_BAND))
             Click(r, "_CtxMenu_SetBandCCIR")
             Assert.True(Radio.WaitFor(Function() r.Ctl("frequency").Text = "87.50"))
             r.Dispose()

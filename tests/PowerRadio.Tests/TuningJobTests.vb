@@ -9,11 +9,6 @@ Public Class TuningJobTests
     Const Presets As String = "Preset1=88600 | WELLE 88 | 0 | 0" & vbLf & "Preset2=97400 | INFO 974 | 0 | 0" & vbLf
     Const RegKey As String = "HKEY_LOCAL_MACHINE\Software\PowerRadio"
 
-    Shared Function Prop(ByVal r As Radio, ByVal id As FMPropID) As Integer
-        Dim v As Integer
-        FMGetProp(r.Field("hFM"), id, v)
-        Return v
-    End Function
 
     Shared Function Txt(ByVal r As Radio, ByVal name As String) As String
         Return CType(r.Field(name), Control).Text.Trim
@@ -36,7 +31,7 @@ Public Class TuningJobTests
             Assert.True(Radio.WaitFor(Function() Txt(r, "PSname") = "INFO 974"))
             Assert.Empty(Dialogs.Seen)
             Assert.Equal("97.40", Txt(r, "_frequency"))
-            Assert.Equal({97400, 30, 1}, {Prop(r, FMPropID.FMPROP_FREQUENCY), Prop(r, FMPropID.FMPROP_MIN_SEEK_RSSI), Prop(r, FMPropID.FMPROP_MONO)})
+            Assert.Equal({97400, 30, 1}, {r.Prop(FMPropID.FMPROP_FREQUENCY), r.Prop(FMPropID.FMPROP_MIN_SEEK_RSSI), r.Prop(FMPropID.FMPROP_MONO)})
             Assert.Same(r.Field("StereoImg")(2), CType(r.Ctl("Stereoi"), TControls.TPictureBox).IImage2)
             Assert.Equal("INFO 974", Registry.GetValue(RegKey, "StationName", Nothing))
         End Using
@@ -58,7 +53,7 @@ Public Class TuningJobTests
             r.Tap("fDowni", 2000)
             Radio.Pump(300)
             Assert.Equal("87.50", Txt(r, "_frequency"))
-            Assert.Equal(87500, Prop(r, FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(87500, r.Prop(FMPropID.FMPROP_FREQUENCY))
             r.Tap("fDowni")
             Radio.Pump(300)
             Assert.Equal(87500, CInt(r.Field("g_frequency")))
@@ -66,10 +61,10 @@ Public Class TuningJobTests
             ' The release ends the repeat.
             r.Tap("fUpi", 1100)
             Radio.Pump(300)
-            Dim f As Integer = Prop(r, FMPropID.FMPROP_FREQUENCY)
+            Dim f As Integer = r.Prop(FMPropID.FMPROP_FREQUENCY)
             Assert.True(f >= 87700, f.ToString)
             Radio.Pump(800)
-            Assert.Equal(f, Prop(r, FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(f, r.Prop(FMPropID.FMPROP_FREQUENCY))
             Assert.Equal(Format(f / 1000, "#00.00"), Txt(r, "_frequency"))
         End Using
     End Sub
@@ -85,7 +80,7 @@ Public Class TuningJobTests
             r.Tap("fSearchFwdi")
             Assert.True(Radio.WaitFor(Function() Txt(r, "PSname") = "--------"))
             Assert.Equal("106.90", Txt(r, "_frequency"))
-            Assert.Equal(106900, Prop(r, FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(106900, r.Prop(FMPropID.FMPROP_FREQUENCY))
 
             r.Tap("fSearchBacki")
             Assert.Equal("<- SEEK", Txt(r, "PSname"))
@@ -105,14 +100,14 @@ Public Class TuningJobTests
             ' From a known volume: the tuner keeps its own between starts.
             FMSetProp(r.Field("hFM"), FMPropID.FMPROP_VOLUME, 50)
             r.Tap("VolUpi")
-            Assert.Equal(57, Prop(r, FMPropID.FMPROP_VOLUME))
+            Assert.Equal(57, r.Prop(FMPropID.FMPROP_VOLUME))
             Assert.Equal({col(9), col(8)}, {r.Ctl("VOL9").BackColor, r.Ctl("VOL10").BackColor})
 
             r.Tap("VolDowni", 1500)
-            Dim v As Integer = Prop(r, FMPropID.FMPROP_VOLUME)
+            Dim v As Integer = r.Prop(FMPropID.FMPROP_VOLUME)
             Assert.True(v <= 36, v.ToString)
             Radio.Pump(600)
-            Assert.Equal(v, Prop(r, FMPropID.FMPROP_VOLUME))
+            Assert.Equal(v, r.Prop(FMPropID.FMPROP_VOLUME))
             Dim bars As Integer = Math.Round(v / 6.67)
             Assert.Equal({col(9), col(8)}, {r.Ctl("VOL" & bars).BackColor, r.Ctl("VOL" & (bars + 1)).BackColor})
         End Using
@@ -123,9 +118,9 @@ Public Class TuningJobTests
         Using r As New Radio(Presets & "Frequency=88600" & vbLf)
             For Each k As String() In {New String() {"AudioPath", "1", "AudioPath", "AudioPathImg"}, New String() {"AudioMute", "7", "Mute", "AudioMuteImg"},
                                        New String() {"Blend", "9", "Blend", "BlendImg"}, New String() {"Stereo", "6", "Mono", "StereoImg"}}
-                Dim before As Integer = Prop(r, CInt(k(1)))
+                Dim before As Integer = r.Prop(CInt(k(1)))
                 r.Tap(k(0) & "i")
-                Dim after As Integer = Prop(r, CInt(k(1)))
+                Dim after As Integer = r.Prop(CInt(k(1)))
                 Assert.Equal(1 - before, after)
                 Assert.Equal(CStr(after), Registry.GetValue(RegKey, k(2), Nothing))
                 ' Stereo shows its first image for 0, the others their third.
@@ -134,10 +129,10 @@ Public Class TuningJobTests
             Next
 
             ' The audio path key turns from what the tuner has, not what the form last set.
-            FMSetProp(r.Field("hFM"), FMPropID.FMPROP_AUDIOPATH, 1 - Prop(r, FMPropID.FMPROP_AUDIOPATH))
-            Dim path As Integer = Prop(r, FMPropID.FMPROP_AUDIOPATH)
+            FMSetProp(r.Field("hFM"), FMPropID.FMPROP_AUDIOPATH, 1 - r.Prop(FMPropID.FMPROP_AUDIOPATH))
+            Dim path As Integer = r.Prop(FMPropID.FMPROP_AUDIOPATH)
             r.Tap("AudioPathi")
-            Assert.Equal(1 - path, Prop(r, FMPropID.FMPROP_AUDIOPATH))
+            Assert.Equal(1 - path, r.Prop(FMPropID.FMPROP_AUDIOPATH))
         End Using
     End Sub
 
@@ -157,12 +152,12 @@ Public Class TuningJobTests
             r.Tap("presetbanklbl")
             Assert.Equal({"FM2/2", "KLASSIK"}, {r.Ctl("presetbanklbl").Text, key(0).Text2})
             r.Tap("p0i")
-            Assert.True(Radio.WaitFor(Function() Prop(r, FMPropID.FMPROP_FREQUENCY) = 100300 AndAlso key(0).IImage Is active))
+            Assert.True(Radio.WaitFor(Function() r.Prop(FMPropID.FMPROP_FREQUENCY) = 100300 AndAlso key(0).IImage Is active))
 
             ' An empty key does not tune; the label wraps to the first bank.
             r.Tap("p3i")
             Radio.Pump(300)
-            Assert.Equal(100300, Prop(r, FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(100300, r.Prop(FMPropID.FMPROP_FREQUENCY))
             r.Tap("presetbanklbl")
             Assert.Equal("FM1/2", r.Ctl("presetbanklbl").Text)
         End Using
@@ -183,7 +178,7 @@ Public Class TuningJobTests
             Enter(r, "_CtxFrequency_Enter", "120")
             Radio.Pump(300)
             Assert.Equal({"Frequency out of range: 87.50 - 108.0"}, Dialogs.Seen)
-            Assert.Equal(100300, Prop(r, FMPropID.FMPROP_FREQUENCY))
+            Assert.Equal(100300, r.Prop(FMPropID.FMPROP_FREQUENCY))
             Assert.Equal("100.30", Txt(r, "_frequency"))
         End Using
     End Sub
@@ -203,7 +198,7 @@ Public Class TuningJobTests
                           "Number of preset banks (3)", "Set Exit Option (2)"},
                          {"_CtxMenu_SetRSSI", "_CtxMenu_ScanWaitTimeout", "_Ctxmenu_SquelchLevel", "_Ctxmenu_AutoScanAFLevel", "_Ctxmenu_TAvolume",
                           "_CtxMenu_SetBankCount", "_Ctxmenu_ExitOption"}.Select(Function(m) CType(r.Field(m), MenuItem).Text))
-            Assert.Equal(30, Prop(r, FMPropID.FMPROP_MIN_SEEK_RSSI))
+            Assert.Equal(30, r.Prop(FMPropID.FMPROP_MIN_SEEK_RSSI))
             Assert.Equal("FM1/3", r.Ctl("presetbanklbl").Text)
             Enter(r, "_Ctxmenu_TAvolume", "")
             Assert.Equal("TA volume (OFF)", CType(r.Field("_Ctxmenu_TAvolume"), MenuItem).Text)
