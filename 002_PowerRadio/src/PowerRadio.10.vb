@@ -466,9 +466,8 @@ Partial Public Class PowerRadio
 
             ptrl = FindControl("BattStatus")
             ptrl.SuspendRender = True
-            ' Only the location is set here, so the label keeps whatever Size it already has when
-            ' Scale is applied.
             ptrl.Location = New Point(250, Height / ScaleFactor - 35)
+            ptrl.Size = New Size(280, 22)
             ptrl.Scale(New SizeF(ScaleFactor, ScaleFactor))
             ptrl.SuspendRender = False
 

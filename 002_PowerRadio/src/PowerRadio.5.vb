@@ -130,7 +130,7 @@ Partial Public Class PowerRadio
                 Exit Select
             Case 10
             Case Else
-                omenu.ContextMenu.Show(omenu, New Point(omenu.Left, omenu.Top))
+                omenu.ContextMenu.Show(omenu, New Point(0, 0))
                 Exit Select
         End Select
     End Sub

@@ -79,8 +79,10 @@ Partial Public Class PowerRadio
         Me.AutoValidate = System.Windows.Forms.AutoValidate.Disable
         Me.ClientSize = New System.Drawing.Size(480, 748)
         Me.Location = New System.Drawing.Point(0, 52)
-        ' Placed where Location says, as on the phone, not where the desktop puts a new window.
+        ' Placed where Location says and without a caption, as on the phone, not where and how the
+        ' desktop puts a new window.
         Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
         Me.Name = "PowerRadio"
         Me.Text = "Power Radio"
         Me.ResumeLayout(False)
