@@ -501,7 +501,7 @@ Partial Public Class PowerRadio : Inherits TForm
                     End If
                     If donxtxt Then
                         RdsTxtP.Text = RdsTxt.Text
-                        RdsTxt.Tag = ""
+                        RdsTxtP.Tag = ""
                     End If
 
                     If RdsTxt.Text <> txts.ToString Then

@@ -527,6 +527,7 @@ Partial Public Class PowerRadio
                         Case "FMBAND"
                             If (xx(1) >= 0 And (xx(1) <= 2)) Then
                                 g_Band = xx(1)
+                                mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_BAND, g_Band)
                             End If
 
                         Case "MINSEEKRSSI"
@@ -592,7 +593,7 @@ Partial Public Class PowerRadio
 
             ' The bank count is raised to fit every loaded preset. For example, 24 presets with 6
             ' buttons give at least 4 banks.
-            Dim cnt As Int32 = pTable.Length \ PresetButtonCount
+            Dim cnt As Int32 = (pTable.Length + PresetButtonCount - 1) \ PresetButtonCount
             Dim bank As Int32
             Dim lane As Int32
 

@@ -67,7 +67,7 @@ Public Class StationJobTests
 
     <Fact>
     Public Sub MenuScanAsksWithoutEarplugKeepsLockedPresetsAndBacksUpTheIni()
-        Const Ini As String = "Preset1=90000 | OLD | 0 | 0" & vbLf & "Preset2=99000 | MINE | 1 | 0" & vbLf & "Frequency=90000" & vbLf
+        Const Ini As String = "Preset1=90000 | OLD | 0 | 0" & vbLf & "Preset2=99000 | MINE | 1 | 0" & vbLf & "Preset26=91300 | KEY26 | 1 | 0" & vbLf & "Frequency=90000" & vbLf
         Const Hw As String = "HKEY_LOCAL_MACHINE\System\State\Hardware"
         Using r As New Radio(Ini)
             Microsoft.Win32.Registry.SetValue(Hw, "Headset", 0)
@@ -85,13 +85,18 @@ Public Class StationJobTests
             Assert.True(Radio.WaitFor(Function() r.Field("fspending") = 0, 20000))
             Assert.Equal({"88600 WELLE 88", "99000 MINE", "95800 WELLE 88", "97400 INFO 974", "100300 KLASSIK", "106900 "}, Names(r, 6))
             Assert.Equal(Ini, IO.File.ReadAllText(IO.Directory.GetFiles(Radio.Folder, "PowerRadio_*.ini").Single()))
+            ' The scan leaves one bank; the next start raises it to show the locked preset on key 26.
+            r.Dispose()
+            Using r2 As New Radio(IO.File.ReadAllText(Radio.IniFile))
+                Assert.Equal("FM1/2", r2.Field("presetbanklbl").Text)
+            End Using
         End Using
     End Sub
 
     <Fact>
     Public Sub RdsDataIsShownAndTheClockSyncsTheDevice()
         Dim longText As String = "Sommerhits aus drei Jahrzehnten, heute mit Wunschmusik am Tag"
-        WithStations("88600|42|D3A1|WELLE 88|10|1|1|M|1001|E0|08|3|Guten Morgen|" & longText & "|95800|D311|1|2" & vbLf &
+        WithStations("88600|42|D3A1|WELLE 88|10|1|1|M|1001|E0|08|3|Guten Morgen|" & longText & "|Kurz|95800|D311|1|2" & vbLf &
                      "97400|35|D311|INFO|1|1|0|S|0000|E0|08|3|-|-|0|0|2" & vbLf,
             Sub()
                 LocalDateTime.SetDateTime(New Date(2001, 1, 1))
@@ -119,6 +124,11 @@ Public Class StationJobTests
                     Assert.True(Radio.WaitFor(Function() txt.Text = longText, 6000))
                     Assert.Equal("Guten Morgen", r.Field("RdsTxtP").Text)
                     Assert.True(Radio.WaitFor(Function() txt.Left < 0, 6000))
+                    ' A short line moved up after a long one that scrolled there starts from the left.
+                    Dim txtP As Control = r.Field("RdsTxtP")
+                    Assert.True(Radio.WaitFor(Function() txtP.Text = longText AndAlso txtP.Left < 0, 12000))
+                    Assert.True(Radio.WaitFor(Function() txtP.Text = "Kurz", 6000))
+                    Assert.True(Radio.WaitFor(Function() txtP.Left = 0, 1000))
                 End Using
             End Sub)
     End Sub
@@ -191,6 +201,11 @@ Public Class StationJobTests
             Assert.True(Radio.WaitFor(Function() r.Ctl("frequency").Text = "87.50"))
             r.Dispose()
             Assert.Contains("TuningStep=50", IO.File.ReadAllLines(Radio.IniFile))
+        End Using
+        ' The saved band is the tuner's before the saved frequency is tuned.
+        Using r As New Radio(P1 & "FMBand=2" & vbLf & "Frequency=80000" & vbLf)
+            Assert.True(Radio.WaitFor(Function() r.Ctl("frequency").Text = "80.00"))
+            Assert.True(r.Field("_CtxMenu_SetBandWIDEJPN").Checked)
         End Using
     End Sub
 
