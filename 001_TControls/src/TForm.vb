@@ -46,4 +46,15 @@ Public Class TForm : Inherits Form
         gGx = Graphics.FromImage(gBuf)
     End Sub
 
+    ''' <summary>
+    ''' The buffer and its graphics go with the form.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        MyBase.Dispose(disposing)
+        If disposing Then
+            gGx.Dispose()
+            gBuf.Dispose()
+        End If
+    End Sub
+
 End Class

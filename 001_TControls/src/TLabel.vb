@@ -114,7 +114,9 @@ Public Class TLabel : Inherits Control
         End If
 
         If nrm Then
-            gGx.FillRectangle(New SolidBrush(BackColor), Left, Top, Width, Height)
+            Using br As New SolidBrush(BackColor)
+                gGx.FillRectangle(br, Left, Top, Width, Height)
+            End Using
         End If
 
         Dim loc As Point
@@ -127,7 +129,9 @@ Public Class TLabel : Inherits Control
             nsize = New Size(mstr.Width, mstr.Height)
 
             loc = GetLocationFromContentAlignment(txtalign, nsize)
-            gGx.DrawString(Text, Font, New SolidBrush(ForeColor), Bounds.Left + loc.X, Bounds.Top + loc.Y)
+            Using br As New SolidBrush(ForeColor)
+                gGx.DrawString(Text, Font, br, Bounds.Left + loc.X, Bounds.Top + loc.Y)
+            End Using
         End If
     End Sub
 
@@ -151,7 +155,7 @@ Public Class TLabel : Inherits Control
 
     ''' <summary>
     ''' Example: with Width 100 and text 40 wide, TopCenter gives X = 30 and TopRight gives 100 - 40
-    ''' - 2 = 58. Y stays 0.
+    ''' - 2 = 58. Y is 0 for the top row, centred for the middle one and at the bottom for the last.
     ''' </summary>
     Private Function GetLocationFromContentAlignment(ByVal alignment As ContentAlignment, ByVal sizeContent As Size) As Point
         Dim pt As New Point(0, 0)
@@ -159,12 +163,18 @@ Public Class TLabel : Inherits Control
         Dim PADDING As Byte = 2
 
         Select Case alignment
-            Case ContentAlignment.TopLeft
+            Case ContentAlignment.TopLeft, ContentAlignment.MiddleLeft, ContentAlignment.BottomLeft
                 pt.X += PADDING
-            Case ContentAlignment.TopRight
+            Case ContentAlignment.TopRight, ContentAlignment.MiddleRight, ContentAlignment.BottomRight
                 pt.X += (Width - sizeContent.Width - PADDING)
-            Case ContentAlignment.TopCenter
+            Case ContentAlignment.TopCenter, ContentAlignment.MiddleCenter, ContentAlignment.BottomCenter
                 pt.X += (Width / 2) - (sizeContent.Width / 2)
+        End Select
+        Select Case alignment
+            Case ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight
+                pt.Y += (Height / 2) - (sizeContent.Height / 2)
+            Case ContentAlignment.BottomLeft, ContentAlignment.BottomCenter, ContentAlignment.BottomRight
+                pt.Y += (Height - sizeContent.Height)
         End Select
 
         Return pt

@@ -215,7 +215,7 @@ Partial Public Class PowerRadio
 
         If Not ((CInt(cePowerState) And &H10000) = &H10000) Then
             ' ref: http://msdn.microsoft.com/library/en-us/coredevice/html/wce50lrfsetsystempowerstate.asp
-            ret = TControls.TPlatform.SetSystemPowerState(Nothing, &H10000, 0)
+            ret = TControls.TPlatform.SetSystemPowerState(Nothing, &H400000, 0)
             If loglevel And 1 Then
                 logWrite("--started from wakeup event (POWER_STATE_UNATTENDED)")
                 logWrite("--SetSystemPowerState returned " & ret)

@@ -77,8 +77,9 @@ Partial Public Class PowerRadio
     End Sub
 
     ''' <summary>
-    ''' Prefills tomorrow at the current time. The mask uses the current culture's separators so the
-    ''' prefilled text lines up with it; with "/" and ":" the mask is "##/##/## ##:##".
+    ''' Prefills tomorrow at the current time, in the current culture's date order and separators
+    ''' with two digits for each part ("M/d/yyyy" is written as "MM/dd/yy"), so the prefilled text
+    ''' lines up with the mask; with "/" and ":" the mask is "##/##/## ##:##".
     ''' </summary>
     Private Sub Ctxmenu_WakeupTimer_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CtxMenu_SetWakeupTimer.Click
         ' grab component parts of date/time strings
@@ -88,7 +89,7 @@ Partial Public Class PowerRadio
 
         ' add one day to current time
         stime = DateAdd(DateInterval.Day, 1, stime)
-        Dim stimestr As String = FormatDateTime(stime, DateFormat.ShortDate) & " " & FormatDateTime(stime, DateFormat.ShortTime)
+        Dim stimestr As String = Format(stime, RegularExpressions.Regex.Replace(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern, "([dMy])\1*", "$1$1") & " HH:mm")
 
         TextBox.Tag = "WAKEUPTIMER"
         TextBox.Mask = "##" + DateSeparator + "##" + DateSeparator + "## ##" + TimeSeparator + "##"
@@ -426,6 +427,7 @@ Partial Public Class PowerRadio
         For x As Integer = 0 To valueNames.Length - 1
             info = info & ".NET version: " & valueNames(x) & vbCrLf
         Next
+        regKey.Close()
         info &= vbCrLf
 
         ' Each version prints its low 16 bits first, then the high 16 bits. Example: 131073
@@ -438,12 +440,12 @@ Partial Public Class PowerRadio
         info &= vbCrLf
 
         info &= "RdsGroups: "
-        ' Mid is 1-based. A '*' at position y is listed under group number y \ 2, so position 5
-        ' gives 2.
+        ' Mid is 1-based. A '*' at position y is listed as group (y - 1) \ 2, A at odd and B at
+        ' even positions, so position 5 gives 2A and position 6 gives 2B.
         For y As Integer = 1 To RdsGroups.Length
             If Mid(RdsGroups.ToString(), y, 1) = "*" Then
-                info &= CStr(y \ 2)
-                If y Mod 1 = 0 Then
+                info &= CStr((y - 1) \ 2)
+                If y Mod 2 = 1 Then
                     info &= "A"
                 Else
                     info &= "B"
@@ -542,7 +544,8 @@ Partial Public Class PowerRadio
     End Sub
 
     Private Sub HelpScreen_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        ' Any click on the help overlay removes it from the form.
+        ' Any click on the help overlay removes it from the form and frees it.
         Me.Controls.Remove(DirectCast(sender, Control))
+        DirectCast(sender, Control).Dispose()
     End Sub
 End Class

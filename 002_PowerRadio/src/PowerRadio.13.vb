@@ -341,6 +341,7 @@ Partial Public Class PowerRadio
                 ScaleFactor = 1
 
                 If (h > w) Then                                                           ' portrait
+                    Landscape = False
                     If FullScreen Then
                         PresetButtonRows = 4
                         PresetButtonCols = 5
@@ -353,6 +354,7 @@ Partial Public Class PowerRadio
                         Me.WindowState = FormWindowState.Normal
                     End If
                 Else
+                    Landscape = True
                     If FullScreen Then
                         PresetButtonRows = 2
                         PresetButtonCols = 6
@@ -373,6 +375,7 @@ Partial Public Class PowerRadio
                 ScaleFactor = 0.5
 
                 If (h > w) Then                                                           ' portrait
+                    Landscape = False
                     If FullScreen Then
                         PresetButtonRows = 6
                         PresetButtonCols = 5
@@ -385,6 +388,7 @@ Partial Public Class PowerRadio
                         Me.WindowState = FormWindowState.Normal
                     End If
                 Else
+                    Landscape = True
                     If FullScreen Then
                         PresetButtonRows = 2
                         PresetButtonCols = 8
@@ -403,6 +407,7 @@ Partial Public Class PowerRadio
                 ScaleFactor = 0.5
 
                 If (h > w) Then                                                           ' portrait
+                    Landscape = False
                     If FullScreen Then
                         PresetButtonRows = 4
                         PresetButtonCols = 5
@@ -417,6 +422,7 @@ Partial Public Class PowerRadio
                         Me.WindowState = FormWindowState.Normal
                     End If
                 Else
+                    Landscape = True
                     If FullScreen Then
                         PresetButtonRows = 2
                         PresetButtonCols = 6

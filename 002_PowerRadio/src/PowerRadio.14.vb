@@ -107,7 +107,7 @@ Partial Public Class PowerRadio
                     Dim cMenuCooked As New PRMenuItem
                     cMenuCooked.SkinPath = objParentDirectory.FullName & "\" & f.Name
                     cMenuCooked.Text = s
-                    If UCase(app_path & "\" & f.Name) = UCase(SelectedSkin) Then cMenuCooked.Checked = True
+                    If UCase(cMenuCooked.SkinPath) = UCase(SelectedSkin) Then cMenuCooked.Checked = True
                     CtxMenu_SkinLoad.MenuItems.Add(cMenuCooked)
                     AddHandler cMenuCooked.Click, AddressOf CtxMenu_SelectSkin_Click
                 End If
@@ -447,6 +447,7 @@ Partial Public Class PowerRadio
         ' The whole source is stretched to fill the target, so the aspect ratio follows the
         ' requested size rather than the source.
         gr.DrawImage(bmp, New Rectangle(0, 0, bmpn.Width, bmpn.Height), New Rectangle(0, 0, bmp.Width, bmp.Height), GraphicsUnit.Pixel)
+        gr.Dispose()
 
         Return bmpn
     End Function

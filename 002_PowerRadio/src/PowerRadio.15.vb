@@ -328,6 +328,7 @@ Class Presets
         End Get
 
         Set(ByVal value)
+            If lpTable Is Nothing Then ReDim lpTable(index)
             If index >= lpTable.Length Then ReDim Preserve lpTable(index)
             lpTable(index) = value
             lpTable(index).Index = index
@@ -577,13 +578,13 @@ Class Presets
     Public Function GetNext(ByVal current As Integer)
         Dim p As Preset
         Dim index As Integer = current
-        Do
+        For n As Integer = 1 To lpTable.Length
             index += 1
-            If index = current Then Return Nothing
             If index > lpTable.Length - 1 Then index = 0
+            If index = current Then Return Nothing
             p = Preset(index)
             If Not p Is Nothing Then Return p
-        Loop
+        Next
         Return Nothing
     End Function
 
@@ -591,13 +592,13 @@ Class Presets
     Public Function GetPrevious(ByVal current As Integer)
         Dim p As Preset
         Dim index As Integer = current
-        Do
+        For n As Integer = 1 To lpTable.Length
             index -= 1
-            If index = current Then Return Nothing
             If index < 0 Then index = lpTable.Length - 1
+            If index = current Then Return Nothing
             p = Preset(index)
             If Not p Is Nothing Then Return p
-        Loop
+        Next
         Return Nothing
     End Function
 

@@ -265,6 +265,7 @@ Partial Public Class PowerRadio
                 If UCase(Strings.Left(valueName(i), 3)) = "LOG" Then delVal = False
                 If delVal Then keyHandle.DeleteValue(valueName(i))
             Next
+            keyHandle.Close()
         End If
 
     End Sub

@@ -323,7 +323,7 @@ Partial Public Class PowerRadio : Inherits TForm
                             FMGetProp(hFM, FMPropID.FMPROP_VOLUME, TApreviousVolume)
                             FMGetProp(hFM, FMPropID.FMPROP_MUTE, TApreviousMuteState)
                             If TApreviousMuteState = 1 Then
-                                FMSetProp(hFM, FMPropID.FMPROP_MUTE, 1)
+                                FMSetProp(hFM, FMPropID.FMPROP_MUTE, 0)
                             End If
                             FMSetProp(hFM, FMPropID.FMPROP_VOLUME, TAsetVolume)
                         End If
@@ -333,7 +333,7 @@ Partial Public Class PowerRadio : Inherits TForm
                         ' once per announcement.
                         If TApreviousVolume >= 0 Then FMSetProp(hFM, FMPropID.FMPROP_VOLUME, TApreviousVolume)
                         TApreviousVolume = -1
-                        If TApreviousMuteState = 0 Then FMSetProp(hFM, FMPropID.FMPROP_MUTE, TApreviousMuteState)
+                        If TApreviousMuteState = 1 Then FMSetProp(hFM, FMPropID.FMPROP_MUTE, TApreviousMuteState)
                         TApreviousMuteState = -1
                     End If
                 End If
@@ -604,6 +604,7 @@ Partial Public Class PowerRadio : Inherits TForm
         If RdsScriptPar IsNot Nothing Then prs.StartInfo.Arguments = RdsScriptPar
         prs.StartInfo.UseShellExecute = True
         prs.Start()
+        prs.Dispose()
     End Sub
 
 

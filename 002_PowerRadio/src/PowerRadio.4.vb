@@ -264,6 +264,8 @@ Partial Public Class PowerRadio
                 ' Disabled first so the modal box isn't shown again on the next tick.
                 tmr2.Enabled = False
                 MsgBox(msgtxt)
+                ' A running sleep timer gets tmr2 back.
+                If SleepTimer > 0 Then Me.Tag = "SLEEPTIMER" : tmr2.Enabled = True
 
         End Select
     End Sub
@@ -338,6 +340,8 @@ Partial Public Class PowerRadio
                     ' tmr was stopped for the scan; restarting it resumes squelch, volume bars and
                     ' RDS scrolling.
                     tmr.Enabled = True
+                    ' The scan used tmr2; a running sleep timer gets it back.
+                    If SleepTimer > 0 Then Me.Tag = "SLEEPTIMER" : tmr2.Enabled = True
                 End If
             ElseIf reason = 81 Then
                 pTable.SetFrequency(f, g_frequency)

@@ -404,7 +404,7 @@ Partial Public Class PowerRadio
         End If
 
         If (IO.File.Exists(app_path & "\PowerRadio.ini")) Then
-            Dim strCur As IO.StreamReader = New IO.StreamReader(app_path & "\PowerRadio.ini")
+            Using strCur As IO.StreamReader = New IO.StreamReader(app_path & "\PowerRadio.ini")
             Dim aline As String
 
             While strCur.EndOfStream = False
@@ -438,7 +438,7 @@ Partial Public Class PowerRadio
                             End If
                         End If
 
-                        If (Val(params(2)) > 0) Then
+                        If (params.Length > 2 AndAlso Val(params(2)) > 0) Then
                             pTable.SetLockedState(pindex, True)
                         Else
                             pTable.SetLockedState(pindex, False)
@@ -585,7 +585,7 @@ Partial Public Class PowerRadio
                 End If
             End While
 
-            strCur.Close()
+            End Using
 
             ' The init pass stops here. Bank sizing, highlight and hardware setup need the values
             ' from the second pass.

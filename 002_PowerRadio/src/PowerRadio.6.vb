@@ -152,18 +152,17 @@ Partial Public Class PowerRadio
 		' When the file does not exist, only the default fonts are set. The wallpaper and button
 		' images keep their current values.
 		If (System.IO.File.Exists(skinfile)) Then
-			Dim sr As StreamReader
 			Dim line As String
 
-			sr = New StreamReader(skinfile)
+			Using sr As New StreamReader(skinfile)
 
 			Do While Not sr.EndOfStream
 				line = Trim(sr.ReadLine)
-				' Lines starting with ";" and blank lines are skipped.
-				If Strings.Left(line, 1) <> ";" And line.Length > 0 Then
+				' Lines starting with ";", blank lines and lines without "=" (such as a section
+				' header) are skipped.
+				If Strings.Left(line, 1) <> ";" And line.Length > 0 And InStr(line, "=") > 0 Then
 					Dim linesplit() As String = New String(1) {}
-					' Every other line must contain "=", or linesplit(1) does not exist on the
-					' next line. Text after a second "=" is dropped.
+					' Text after a second "=" is dropped.
 					linesplit = Split(line, "=")
 
 					' Every value is read as hexadecimal and passed to FromArgb, so the highest
@@ -357,7 +356,7 @@ Partial Public Class PowerRadio
 			imgSpeaker = GetIImage(imgpath + "Speaker.png")
 		    imgLocked = GetIImage(imgpath + "PresetLocked.png")
 
-			sr.Close()
+			End Using
 		End If
 		System.Windows.Forms.Cursor.Current = Cursors.Default
 

@@ -52,9 +52,9 @@ Public Class POWER_BROADCAST
     ''' </summary>
     Public ReadOnly Property SystemPowerState() As Byte()
         Get
-            ' Holds Length + 1 bytes, but BlockCopy fills only the first Length, so the last
-            ' byte stays zero. For example, Length 8 copies bytes 12–19 into a 9-byte array.
-            Dim stateBuffer(Length) As Byte
+            ' The Length bytes of status data. For example, Length 8 copies bytes 12–19 into an
+            ' 8-byte array.
+            Dim stateBuffer(Length - 1) As Byte
             Buffer.BlockCopy(m_data, 12, stateBuffer, 0, Length)
             Return stateBuffer
         End Get

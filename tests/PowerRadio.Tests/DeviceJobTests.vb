@@ -24,13 +24,13 @@ Public Class DeviceJobTests
 
 
     ''' <summary>
-    ''' Opens the wake-up timer's text box from its menu, types text and presses Enter.
+    ''' Opens the wake-up timer's text box from its menu, types text (if any) and presses Enter.
     ''' </summary>
     Shared Sub Wakeup(ByVal r As Radio, ByVal text As String)
         CType(r.Field("_CtxMenu_SetWakeupTimer"), MenuItem).PerformClick()
         Dim box As TControls.MaskedBox = r.Field("_TextBox")
         Assert.True(box.Visible)
-        box.SetText(text)
+        If text IsNot Nothing Then box.SetText(text)
         r.Run("TextBox_KeyPress", box, New KeyPressEventArgs(Chr(13)))
     End Sub
 
@@ -44,6 +44,11 @@ Public Class DeviceJobTests
             Dim menu As MenuItem = r.Field("_CtxMenu_ClearWakeupTimer")
             Assert.Equal("Clear Wakeup Timer (1)", menu.Text)
             Assert.False(CType(r.Field("_TextBox"), TextBox).Visible)
+
+            ' The prefilled text, tomorrow at this minute, is taken as it stands.
+            Wakeup(r, Nothing)
+            Assert.StartsWith("Wakeup scheduled for ", Dialogs.Seen(1))
+            Assert.InRange(TControls.TNotifications.GetNotifications("PowerRadio").Min(Function(n) n.DateTime), Now.AddDays(1).AddMinutes(-2), Now.AddDays(1))
         End Using
     End Sub
 
@@ -86,7 +91,7 @@ Public Class DeviceJobTests
     <Fact>
     Public Sub HeadsetButtonsTunePresetsSeekAndSetModes()
         Using r As New Radio("Preset1=88600 | WELLE 88 | 0 | 0" & vbLf & "Preset2=97400 | INFO 974 | 0 | 0" & vbLf &
-                             "Preset3=100300 | KLASSIK | 0 | 0" & vbLf & "Frequency=97400" & vbLf)
+                             "Preset3=100300 | KLASSIK" & vbLf & "Frequency=97400" & vbLf)
             Dim press = Sub(code As Integer) r.Run("PowerNotify", CType(0, TControls.TPlatform.PowerEventType), CType(code, TControls.TPlatform.PowerState))
             Dim tuned = Function(f As Integer) Radio.WaitFor(Function() r.Field("g_frequency") = f And r.Prop(FMPropID.FMPROP_FREQUENCY) = f And Not r.Field("fmpending"))
             press(5)

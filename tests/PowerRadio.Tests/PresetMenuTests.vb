@@ -87,6 +87,14 @@ Public Class PresetMenuTests
                           "Preset7=95000 | TUNED | 0 | 4660 | 96000,97000"}, saved)
             table.ClearAllPresets()
             Assert.Equal({Nothing, Nothing, "TWO"}, Enumerable.Range(0, 3).Select(Function(i) Name(table, i)))
+
+            ' Next and previous of the only preset are none; from no preset (-1) the search ends.
+            Assert.Null(table.GetPrevious(2))
+            Dim fresh As Object = Activator.CreateInstance(table.GetType())
+            fresh(0) = table(2)
+            Assert.Null(fresh.GetNext(0))
+            fresh.ClearPreset(0)
+            Assert.True(Task.Run(Function() fresh.GetNext(-1) Is Nothing AndAlso fresh.GetPrevious(-1) Is Nothing).Wait(3000))
         End Using
     End Sub
 End Class

@@ -80,11 +80,14 @@ Public Class StationJobTests
             Assert.Empty(IO.Directory.GetFiles(Radio.Folder, "PowerRadio_*.ini"))
 
             Radio.Pump(400)
+            Click(r, "_CtxMenu_SetSleepTimer")
+            Enter(r, "5")
             Click(r, "_CtxMenu_ScanBand")
             Assert.Null(r.Field("omenu").ContextMenu)
             Assert.True(Radio.WaitFor(Function() r.Field("fspending") = 0, 20000))
             Assert.Equal({"88600 WELLE 88", "99000 MINE", "95800 WELLE 88", "97400 INFO 974", "100300 KLASSIK", "106900 "}, Names(r, 6))
             Assert.Equal(Ini, IO.File.ReadAllText(IO.Directory.GetFiles(Radio.Folder, "PowerRadio_*.ini").Single()))
+            Assert.True(r.Field("_tmr2").Enabled)
             ' The scan leaves one bank; the next start raises it to show the locked preset on key 26.
             r.Dispose()
             Using r2 As New Radio(IO.File.ReadAllText(Radio.IniFile))
@@ -100,7 +103,7 @@ Public Class StationJobTests
                      "97400|35|D311|INFO|1|1|0|S|0000|E0|08|3|-|-|0|0|2" & vbLf,
             Sub()
                 LocalDateTime.SetDateTime(New Date(2001, 1, 1))
-                Using r As New Radio(P1 & "Frequency=88600" & vbLf & "TAvolume=30" & vbLf)
+                Using r As New Radio(P1 & "Frequency=88600" & vbLf & "TAvolume=30" & vbLf & "Mute=1" & vbLf)
                     Dim col As Color() = r.Field("coltable")
                     Dim c As Func(Of String, Color) = Function(n) r.Field(n).ForeColor
                     Assert.True(Radio.WaitFor(Function() c("EONavail") = col(19)))
@@ -109,7 +112,7 @@ Public Class StationJobTests
                     ' TP, TA (and its volume), music, DI stereo and dynamic PTY, TMC, AF; EON with TP.
                     Assert.Equal({col(2), col(3), col(2), col(2), col(1), col(1), col(2), col(2), col(2)},
                         {"TP", "TA", "MS", "DIstereo", "DIart", "DIcompressed", "DIdynPTY", "TMCavail", "AF"}.Select(c))
-                    Assert.Equal(30, r.Prop(FMPropID.FMPROP_VOLUME))
+                    Assert.Equal({30, 0}, {r.Prop(FMPropID.FMPROP_VOLUME), r.Prop(FMPropID.FMPROP_MUTE)})
 
                     Click(r, "_CtxMenu_SyncRdsDateTime")
                     Assert.True(r.Field("_CtxMenu_SyncRdsDateTime").Checked)
@@ -129,6 +132,10 @@ Public Class StationJobTests
                     Assert.True(Radio.WaitFor(Function() txtP.Text = longText AndAlso txtP.Left < 0, 12000))
                     Assert.True(Radio.WaitFor(Function() txtP.Text = "Kurz", 6000))
                     Assert.True(Radio.WaitFor(Function() txtP.Left = 0, 1000))
+
+                    ' A station without the announcement mutes the radio again.
+                    r.Tap("fSearchFwdi")
+                    Assert.True(Radio.WaitFor(Function() r.Field("g_frequency") = 97400 AndAlso r.Prop(FMPropID.FMPROP_MUTE) = 1))
                 End Using
             End Sub)
     End Sub
@@ -150,10 +157,15 @@ Public Class StationJobTests
             Assert.True(Radio.WaitFor(Function() r.Field("g_frequency") = 91300))
             Assert.True(Radio.WaitFor(Function() r.Field("g_frequency") = 95800 AndAlso r.Field("fspending") = 0))
 
+            ' The message on the best frequency leaves a sleep timer running.
+            Click(r, "_CtxMenu_SetSleepTimer")
+            Enter(r, "1")
             Assert.True(Radio.WaitFor(Function() af.Enabled))
             Dialogs.Answer()
             SubItem(af, "choose best").PerformClick()
             Assert.True(Radio.WaitFor(Function() Dialogs.Seen.Contains("already on best frequency.")))
+            r.SetField("SleepTimerStart", Environment.TickCount - 60000)
+            Assert.True(Radio.WaitFor(Function() r.Form.IsDisposed))
         End Using
     End Sub
 
