@@ -2,9 +2,9 @@
 # Builds and starts Power Radio under Mono, on $DISPLAY when set, else on a 480x800 Xvfb screen.
 set -e
 cd "$(dirname "$0")"
-dotnet build -v q -nologo 002_PowerRadio/src/PowerRadio.vbproj
+dotnet build -v q -nologo PowerRadio/src/PowerRadio.vbproj
 . stubs/device.sh
-cd 002_PowerRadio/src/bin/Debug/net48
+cd PowerRadio/src/bin/Debug/net48
 if [ -n "$DISPLAY" ]; then
     exec env MONO_IOMAP=all mono PowerRadio.exe
 fi
