@@ -7,7 +7,6 @@ Imports System.Drawing.Imaging
 Imports Microsoft.Drawing
 
 Imports TControls
-Imports PlatformAPI
 Imports Microsoft.WindowsMobile.Gestures
 
 Partial Public Class PowerRadio

@@ -5,7 +5,6 @@ Imports System.Drawing.Color
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.Marshal
 Imports TControls
-Imports PlatformAPI
 
 Partial Public Class PowerRadio
     Inherits TForm

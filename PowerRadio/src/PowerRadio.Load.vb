@@ -1,10 +1,8 @@
 Imports System.Threading
 Imports TControls.TPlatform
-Imports TControls.TPlatform.Rapi
 Imports System.Runtime.InteropServices
 Imports System.Runtime.CompilerServices
 Imports System.Drawing.Imaging
-Imports Microsoft.WindowsMobile.Status
 Imports System.math
 Imports Microsoft.Win32
 Imports Microsoft.WindowsMobile.Gestures

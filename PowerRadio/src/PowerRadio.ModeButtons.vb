@@ -11,9 +11,6 @@ Imports System
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports Microsoft.WindowsCE.Forms
-Imports mjcWaveAudio2
-Imports PowerRadio.IO
 Imports vb = Microsoft.VisualBasic
 
 #End Region

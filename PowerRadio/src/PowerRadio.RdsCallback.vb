@@ -1,4 +1,3 @@
-Imports mPowerRadio
 Imports TControls
 Imports Microsoft.Win32
 Imports Microsoft.Win32.Registry

@@ -9,7 +9,6 @@ Imports Microsoft.VisualBasic.DateAndTime
 Imports Microsoft.Win32
 Imports TControls
 Imports TControls.TPlatform
-Imports PlatformAPI
 
 
 #End Region
