@@ -185,7 +185,7 @@ Partial Public Class PowerRadio
                 ' outstanding at a time.
                 If (fspending = 0) Then
                     PSname.Text = "<- SEEK"
-                    PSname.ForeColor = coltable(7)
+                    PSname.ForeColor = coltable(AppColors.DatapanelStationnameHighlightColor)
                     PresetUpdOnCallback = True
                     fmpending = True
                     ret = mPowerRadio.FMSeek(hFM, mPowerRadio.FMSeekCmd.FMSeek_Backward)
@@ -196,7 +196,7 @@ Partial Public Class PowerRadio
 
                 If (fspending = 0) Then
                     PSname.Text = "SEEK ->"
-                    PSname.ForeColor = coltable(7)
+                    PSname.ForeColor = coltable(AppColors.DatapanelStationnameHighlightColor)
                     PresetUpdOnCallback = True
                     fmpending = True
                     ret = mPowerRadio.FMSeek(hFM, mPowerRadio.FMSeekCmd.FMSeek_Forward)

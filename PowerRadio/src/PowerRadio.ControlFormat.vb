@@ -47,254 +47,255 @@ Partial Public Class PowerRadio
         ' Colors are set on the plain background labels even when they are hidden. They are
         ' already themed if they are shown later.
         Dim backgrt As Label = CType(FindControl("displaybackground"), Label)
-        ' coltable(0) is the display background color. It is also the BackColor of every label and
-        ' icon on the display, so they blend with it. coltable(20) colors only the controls area.
-        backgrt.BackColor = coltable(0)
+        ' DatapanelColor is the display background color. It is also the BackColor of every label
+        ' and icon on the display, so they blend with it. ControlpanelColor colors only the
+        ' controls area.
+        backgrt.BackColor = coltable(AppColors.DatapanelColor)
         backgrt = CType(FindControl("controlsbackground"), Label)
-        backgrt.BackColor = coltable(20)
+        backgrt.BackColor = coltable(AppColors.ControlpanelColor)
 
-        ' The two line labels invert the display colors: coltable(4) is the background and
-        ' coltable(0) the text. Every other label uses coltable(0) as its background.
+        ' The two line labels invert the display colors: DatapanelFrequencyColor is the background
+        ' and DatapanelColor the text. Every other label uses DatapanelColor as its background.
         lbl = CType(FindControl("line1"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.BackColor = coltable(4)
-        lbl.ForeColor = coltable(0)
+        lbl.BackColor = coltable(AppColors.DatapanelFrequencyColor)
+        lbl.ForeColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         lbl = CType(FindControl("line2"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.BackColor = coltable(4)
-        lbl.ForeColor = coltable(0)
+        lbl.BackColor = coltable(AppColors.DatapanelFrequencyColor)
+        lbl.ForeColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'frequency label
         lbl = CType(FindControl("frequency"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(1)
-        lbl.ForeColor = coltable(5)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelFrequencyFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelFrequencyHighlightColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         lbl = CType(FindControl("psname"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(2)
-        lbl.ForeColor = coltable(6)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelStationnameFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelStationnameColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'rds date
         lbl = CType(FindControl("RdsDate"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(2)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorHighlightColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'rds text
         lbl = CType(FindControl("RdsTxt"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(3)
-        lbl.ForeColor = coltable(12)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelRdstextFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelRdstextColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'rds text previous
         lbl = CType(FindControl("RdsTxtP"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(3)
-        lbl.ForeColor = coltable(12)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelRdstextFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelRdstextColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'traffic programme
         lbl = CType(FindControl("TP"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'traffic announcement
         lbl = CType(FindControl("TA"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'stereo
         lbl = CType(FindControl("DIstereo"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'programme type
         lbl = CType(FindControl("PTY"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'programme type dynamic
         lbl = CType(FindControl("DIdynPTY"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'coverage
         lbl = CType(FindControl("coverage"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'EON available
         lbl = CType(FindControl("EONavail"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'TMC available
         lbl = CType(FindControl("TMCavail"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'RDS clock
         lbl = CType(FindControl("RdsCLK"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'show af on display
         lbl = CType(FindControl("AF"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'show presetbank
         lbl = CType(FindControl("presetbanklbl"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(2)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorHighlightColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'RDS indicator
         lbl = CType(FindControl("RDSind"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'programme reference
         lbl = CType(FindControl("ProgRef"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'country
         lbl = CType(FindControl("country"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'language
         lbl = CType(FindControl("language"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'dynamic programme type art
         lbl = CType(FindControl("DIart"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'dynamic programme type compressed
         lbl = CType(FindControl("DIcompressed"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'music/speech
         lbl = CType(FindControl("MS"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(1)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'log
         lbl = CType(FindControl("LOG"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
         ' This label uses a fixed red rather than a theme color, so it stays red in every theme.
         lbl.ForeColor = Color.Red
-        lbl.BackColor = coltable(0)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'countdown
         lbl = CType(FindControl("countdown"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(13)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelSleeptimerColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'RSSI label
         lbl = CType(FindControl("RSSIlbl"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(0)
-        lbl.ForeColor = coltable(2)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.DatapanelIndicatorFont)
+        lbl.ForeColor = coltable(AppColors.DatapanelIndicatorHighlightColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         'antenna image
         pbx = CType(FindControl("antenna"), TControls.TPictureBox)
         pbx.SuspendRender = True
-        pbx.BackColor = coltable(0)
+        pbx.BackColor = coltable(AppColors.DatapanelColor)
         pbx.IImage = imgAntenna
         pbx.SuspendRender = False
 
         'volume image
         pbx = CType(FindControl("volume"), TControls.TPictureBox)
         pbx.SuspendRender = True
-        pbx.BackColor = coltable(0)
+        pbx.BackColor = coltable(AppColors.DatapanelColor)
         pbx.IImage = imgSpeaker
         pbx.SuspendRender = False
 
         'batt status
         lbl = CType(FindControl("BattStatus"), TControls.TLabel)
         lbl.SuspendRender = True
-        lbl.Font = fontTable(8)
-        lbl.ForeColor = coltable(24)
-        lbl.BackColor = coltable(0)
+        lbl.Font = fontTable(AppFonts.BatteryStatusFont)
+        lbl.ForeColor = coltable(AppColors.BatteryStatusColor)
+        lbl.BackColor = coltable(AppColors.DatapanelColor)
         lbl.SuspendRender = False
 
         Dim c As Control
@@ -303,9 +304,9 @@ Partial Public Class PowerRadio
         ' touched here.
         For i As Integer = 1 To 15
             c = FindControl("VOL" & i)
-            c.BackColor = coltable(8)
+            c.BackColor = coltable(AppColors.DatapanelVolumebarsColor)
             c = FindControl("RSSI" & i)
-            c.BackColor = coltable(10)
+            c.BackColor = coltable(AppColors.DatapanelRSSIbarsColor)
 
             ' Both bar counts are reset to 0 before UpdateVolumeBars and UpdateRSSIbars run, so
             ' those calls start from an all-zero state.

@@ -20,13 +20,6 @@ Partial Public Class PowerRadio
 #Region " new Form2 functions "
     Sub CreatePresetButton(ByVal nr As Integer, Optional ByVal validbutton As Boolean = False, Optional ByVal imagepath As String = "")
         Dim IsVisible As Boolean = False
-        Dim x As Integer = (nr Mod PresetButtonCols) * 96 + 3
-
-        ' The portrait top offset reuses TMRINTERVAL (200), so changing that constant also moves
-        ' the portrait preset grid. Presets fill row by row on a 96 x 62 pitch in unscaled units.
-        ' For example, with 3 columns preset 4 sits at column 1, row 1: x = 99, y = 62 + 175 = 237
-        ' in landscape.
-        Dim y = (nr \ PresetButtonCols) * 62 + IIf(Landscape, 175, TMRINTERVAL)
 
         ' Command button for preset ...
         Dim pic As TPictureBox = Nothing
@@ -40,11 +33,11 @@ Partial Public Class PowerRadio
             pic.SuspendRender = True
 
             pic.Text = Nothing
-            pic.TextForeColor = coltable(15) '.White
-            pic.TextFont = fontTable(4)
+            pic.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyColor) '.White
+            pic.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont)
             pic.Text2 = Nothing
-            pic.Text2ForeColor = coltable(17) '.LightGreen
-            pic.Text2Font = fontTable(6)
+            pic.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameColor) '.LightGreen
+            pic.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameFont)
             ' The menu is built only when a button is first created. Later calls reuse it and only
             ' change which items are enabled.
             ctx = pic.ContextMenu
@@ -58,11 +51,11 @@ Partial Public Class PowerRadio
             Me.Controls.Add(pic)
 
             pic.Text = Nothing
-            pic.TextForeColor = coltable(15) '.White
-            pic.TextFont = fontTable(4)
+            pic.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyColor) '.White
+            pic.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont)
             pic.Text2 = Nothing
-            pic.Text2ForeColor = coltable(17) '.LightGreen
-            pic.Text2Font = fontTable(6)
+            pic.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameColor) '.LightGreen
+            pic.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameFont)
 
             ' The 90 x 56 button inside the 96 x 62 grid pitch leaves a 6 px gap between buttons
             ' before scaling.
@@ -182,8 +175,11 @@ Partial Public Class PowerRadio
 
     End Sub
     Private Sub SetPresetButtonPL(ByVal nr As Integer)
+        ' Presets fill row by row on a 96 x 62 pitch in unscaled units, from y = 200 in portrait
+        ' and 175 in landscape. For example, with 3 columns preset 4 sits at column 1, row 1: x =
+        ' 99, y = 62 + 175 = 237 in landscape.
         Dim x As Integer = (nr Mod PresetButtonCols) * 96 + 3
-        Dim y = (nr \ PresetButtonCols) * 62 + IIf(Landscape, 175, TMRINTERVAL)
+        Dim y = (nr \ PresetButtonCols) * 62 + IIf(Landscape, 175, 200)
 
         ' Command button for preset ...
         Dim pic As TPictureBox = CType(FindControl("p" & nr & "i"), TPictureBox)

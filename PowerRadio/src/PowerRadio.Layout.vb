@@ -495,10 +495,10 @@ Partial Public Class PowerRadio
         lbl2.Top = H - lbl2.Height - Me.Top
         lbl1.Height = lbl2.Top
         ' sc is the leftover height: the screen height below the form top, minus the preset button
-        ' area (PresetButtonRows * 62 plus TMRINTERVAL, less 6, scaled), minus the background. It
-        ' is converted to Integer here. The next line halves it with truncation toward zero, and
-        ' half the slack is given to the controls background.
-        sc = H - Me.Top - ((TMRINTERVAL + PresetButtonRows * 62) - 6) * ScaleFactor - lbl2.Height
+        ' area (PresetButtonRows * 62 below its portrait top of 200, less 6, scaled), minus the
+        ' background. It is converted to Integer here. The next line halves it with truncation
+        ' toward zero, and half the slack is given to the controls background.
+        sc = H - Me.Top - ((200 + PresetButtonRows * 62) - 6) * ScaleFactor - lbl2.Height
         sc \= 2
         ' Raising the top by sc and growing the height by sc keeps the bottom edge fixed. For
         ' example, with sc = 40 the top moves up 40 and the height grows by 40. A negative sc

@@ -78,14 +78,14 @@ Partial Public Class PowerRadio
         fmpending = False
         GestureKind = 0
         OnScanWaitName = True
-        CtlUpdateCtr = 5
-        tmr10sctr = 50
+        CtlUpdateCtr = CTLUPDATEINTERVAL
+        tmr10sctr = TMRUPDATEINTERVAL10sec
         TApreviousVolume = -1
         TApreviousMuteState = -1
-        ' ReDim takes the upper bound, so this gives 25 colours (0 to 24). The same holds for
-        ' every ReDim below.
-        ReDim coltable(24)
-        ReDim fontTable(8)
+        ' ReDim takes the upper bound, so this gives one slot per AppColors and AppFonts member.
+        ' The same holds for every ReDim below.
+        ReDim coltable(AppColors.count - 1)
+        ReDim fontTable(AppFonts.count - 1)
         ' AFtblLast starts at -1 and AFtableRaw holds 101 entries (0 to 100).
         ReDim AFtableRaw(100)
         SleepTimerStart = 0

@@ -111,8 +111,8 @@ Partial Public Class PowerRadio
             ' Restyles the box as a full-width input line, because the frequency entry gives it
             ' the frequency label's look.
             TextBox.Font = New Font("Tahoma", 10, FontStyle.Regular)
-            TextBox.BackColor = coltable(21)
-            TextBox.ForeColor = coltable(23)
+            TextBox.BackColor = coltable(AppColors.ControlpanelButtonBackColor)
+            TextBox.ForeColor = coltable(AppColors.ControlpanelButtonHighlightColor)
             TextBox.TextAlign = HorizontalAlignment.Center
             TextBox.Left = 0
             TextBox.Top = line1.Top + 2
@@ -213,7 +213,7 @@ Partial Public Class PowerRadio
         ' checking if we were started by a wakeup event, and
         ' try to set the state to POWER_STATE_UNATTENDED
 
-        If Not ((CInt(cePowerState) And &H10000) = &H10000) Then
+        If Not ((cePowerState And TControls.TPlatform.PowerState.On) = TControls.TPlatform.PowerState.On) Then
             ' ref: http://msdn.microsoft.com/library/en-us/coredevice/html/wce50lrfsetsystempowerstate.asp
             ret = TControls.TPlatform.SetSystemPowerState(Nothing, &H400000, 0)
             If loglevel And 1 Then
@@ -517,12 +517,12 @@ Partial Public Class PowerRadio
                 ' Indices run from 1 to 15.
                 If arrVolBars(i) = 0 Then
                     arrVolBars(i) = 1
-                    lbl.BackColor = coltable(9)
+                    lbl.BackColor = coltable(AppColors.DatapanelVolumebarsHighlightColor)
                 End If
             Else
                 If arrVolBars(i) = 1 Then
                     arrVolBars(i) = 0
-                    lbl.BackColor = coltable(8)
+                    lbl.BackColor = coltable(AppColors.DatapanelVolumebarsColor)
                 End If
             End If
         Next i
@@ -541,12 +541,12 @@ Partial Public Class PowerRadio
             If i <= rssiLevel Then
                 If arrRssiBars(i) = 0 Then
                     arrRssiBars(i) = 1
-                    lbl.BackColor = coltable(11)
+                    lbl.BackColor = coltable(AppColors.DatapanelRSSIbarsHighlightColor)
                 End If
             Else
                 If arrRssiBars(i) = 1 Then
                     arrRssiBars(i) = 0
-                    lbl.BackColor = coltable(10)
+                    lbl.BackColor = coltable(AppColors.DatapanelRSSIbarsColor)
                 End If
             End If
 

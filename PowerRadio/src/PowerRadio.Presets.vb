@@ -26,9 +26,9 @@ Partial Public Class PowerRadio
 
         iPwr.IImage2 = PwrImg(1) 'update PWRI control
         frequency.Text = "WAIT"
-        frequency.ForeColor = coltable(5)
+        frequency.ForeColor = coltable(AppColors.DatapanelFrequencyHighlightColor)
         PSname.Text = "PWR off"
-        PSname.ForeColor = coltable(7)
+        PSname.ForeColor = coltable(AppColors.DatapanelStationnameHighlightColor)
         ' Forces the WAIT and PWR off texts to paint now, because the save and cleanup steps that
         ' follow block the UI thread.
         Refresh()
@@ -47,23 +47,23 @@ Partial Public Class PowerRadio
         'Clear RDS, PTY, TMC, EON
         RdsTxt.Text = ""
         RdsTxtP.Text = ""
-        TP.ForeColor = coltable(1)
-        TA.ForeColor = coltable(1)
+        TP.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        TA.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
 
         RdsTxt.Text = ""
         RdsTxtP.Text = ""
         coverage.Text = "AREA"
-        coverage.ForeColor = coltable(1)
+        coverage.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
         PTY.Text = "PTY"
-        PTY.ForeColor = coltable(1)
-        MS.ForeColor = coltable(1)
-        DIstereo.ForeColor = coltable(1)
-        DIart.ForeColor = coltable(1)
-        DIcompressed.ForeColor = coltable(1)
-        DIdynPTY.ForeColor = coltable(1)
-        RdsCLK.ForeColor = coltable(1)
-        TMCavail.ForeColor = coltable(1)
-        EONavail.ForeColor = coltable(1)
+        PTY.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        MS.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        DIstereo.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        DIart.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        DIcompressed.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        DIdynPTY.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        RdsCLK.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        TMCavail.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
+        EONavail.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
 
         RdsDate.Text = ""
 
@@ -126,7 +126,7 @@ Partial Public Class PowerRadio
         Select Case fspending
             Case 1, 2
                 fspending = 1
-                ScanBand(82)
+                ScanBand(PRCallbackReason.FreqChangedWithFail)
                 Exit Select
             Case 10
             Case Else
@@ -182,15 +182,15 @@ Partial Public Class PowerRadio
         CreatePresetButton(index, True, iname)
 
         If (pi = lastPreset) Then
-            ctlbutton.TextFont = fontTable(5)
-            ctlbutton.TextForeColor = coltable(16)
-            ctlbutton.Text2Font = fontTable(7)
-            ctlbutton.Text2ForeColor = coltable(18)
+            ctlbutton.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyHighlightFont)
+            ctlbutton.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyHighlightColor)
+            ctlbutton.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameHighlightFont)
+            ctlbutton.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameHighlightColor)
         Else
-            ctlbutton.TextFont = fontTable(4)
-            ctlbutton.TextForeColor = coltable(15)
-            ctlbutton.Text2Font = fontTable(6)
-            ctlbutton.Text2ForeColor = coltable(17)
+            ctlbutton.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont)
+            ctlbutton.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyColor)
+            ctlbutton.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameFont)
+            ctlbutton.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameColor)
         End If
 
         ' Frequencies are kept in kHz, and anything below 76000 is treated as empty. For example,
@@ -277,10 +277,10 @@ Partial Public Class PowerRadio
                 Dim ctl As TPictureBox = FindControl("p" & pl & "i")
 
                 ctl.SuspendRender = True
-                ctl.TextFont = fontTable(4)
-                ctl.TextForeColor = coltable(15)
-                ctl.Text2Font = fontTable(6)
-                ctl.Text2ForeColor = coltable(17)
+                ctl.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont)
+                ctl.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyColor)
+                ctl.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameFont)
+                ctl.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameColor)
                 ctl.IImage = imgPresetButton
                 ctl.SuspendRender = False
             End If
@@ -336,10 +336,10 @@ Partial Public Class PowerRadio
 
                 ctl.SuspendRender = False
 
-                ctl.TextFont = fontTable(5)
-                ctl.TextForeColor = coltable(16)
-                ctl.Text2Font = fontTable(7)
-                ctl.Text2ForeColor = coltable(18)
+                ctl.TextFont = fontTable(AppFonts.DatapanelPresetbuttonFrequencyHighlightFont)
+                ctl.TextForeColor = coltable(AppColors.DatapanelPresetButtonFrequencyHighlightColor)
+                ctl.Text2Font = fontTable(AppFonts.DatapanelPresetbuttonStationnameHighlightFont)
+                ctl.Text2ForeColor = coltable(AppColors.DatapanelPresetButtonStationnameHighlightColor)
                 ctl.IImage = imgPresetButtonActive
 
                 ctl.SuspendRender = False
@@ -502,7 +502,7 @@ Partial Public Class PowerRadio
                             ' one this code started.
                             fmpending = True
                             mPowerRadio.FMSetProp(hFM, mPowerRadio.FMPropID.FMPROP_FREQUENCY, g_frequency)
-                            Me.PRCallback(89)
+                            Me.PRCallback(PRCallbackReason.FreqRefresh)
 
                         Case "AUDIOPATH"
                             If (xx(1) >= 0 And (xx(1) <= 1)) Then
@@ -548,7 +548,7 @@ Partial Public Class PowerRadio
                             ShowBattInfo = xx(1)
 
                         Case "TUNINGSTEP"
-                            If (Val(xx(1)) = TMRUPDATEINTERVAL10sec) Or (Val(xx(1)) = 100) Then
+                            If (Val(xx(1)) = 50) Or (Val(xx(1)) = 100) Then
                                 g_TuneStep = Val(xx(1))
                             End If
 

@@ -91,7 +91,7 @@ Partial Public Class PowerRadio : Inherits TForm
 
         Select Case why
 
-            Case 80 To 84, 89
+            Case PRCallbackReason.FreqTuned To PRCallbackReason.FreqChangedAF, PRCallbackReason.FreqRefresh
 
                 ' frequency changed - service return values and reset all displays
                 fcpending = 0
@@ -132,7 +132,7 @@ Partial Public Class PowerRadio : Inherits TForm
 
                 Else
                     ' registry update need if switch to no RDS mode !!!
-                    If why = 80 Or why = 81 Or why = 84 Or why = 89 Or RdsRegUpdFreq Then
+                    If why = PRCallbackReason.FreqTuned Or why = PRCallbackReason.FreqChanged Or why = PRCallbackReason.FreqChangedAF Or why = PRCallbackReason.FreqRefresh Or RdsRegUpdFreq Then
                         RdsRegUpdFreq = False
                         SetValue(PRregkey, "Frequency", sf, RegistryValueKind.String)
                         SetValue(PRregkey, "RdsTextMessage", "", RegistryValueKind.String)
@@ -147,7 +147,7 @@ Partial Public Class PowerRadio : Inherits TForm
 
 
                     PSname.Text = "--------"
-                    PSname.ForeColor = coltable(6)
+                    PSname.ForeColor = coltable(AppColors.DatapanelStationnameColor)
                     ' The first two text-ready callbacks after a frequency change are discarded;
                     ' see the countdown in the RdsTXTready case.
                     fcwait = 2
@@ -163,7 +163,7 @@ Partial Public Class PowerRadio : Inherits TForm
                 ' Zero until a PI arrives for the new frequency.
                 RdsPI = 0
 
-                frequency.ForeColor = coltable(5)
+                frequency.ForeColor = coltable(AppColors.DatapanelFrequencyHighlightColor)
                 TP.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
                 TA.ForeColor = coltable(PowerRadioColorTableIndex.RDSnormal)
                 RdsTxt.Text = ""

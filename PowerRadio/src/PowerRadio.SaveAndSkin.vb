@@ -139,15 +139,15 @@ Partial Public Class PowerRadio
 
 		'Default fonts, will be overwritten if attribute is found in skin file 
 		'fontTable(0 - 8)
-		fontTable(0) = New Font("Tahoma", 7, FontStyle.Regular)
-		fontTable(1) = New Font("Digital-7", 32, FontStyle.Bold)
-		fontTable(2) = New Font("Digital-7", 18, FontStyle.Bold)
-		fontTable(3) = New Font("Tahoma", 7, FontStyle.Regular)
-		fontTable(4) = New Font("Tahoma", 9, FontStyle.Regular)
-		fontTable(5) = New Font("Tahoma", 9, FontStyle.Bold)
-		fontTable(6) = New Font("Tahoma", 6, FontStyle.Regular)
-		fontTable(7) = New Font("Tahoma", 6, FontStyle.Regular)
-		fontTable(8) = New Font("Tahoma", 7, FontStyle.Regular)
+		fontTable(AppFonts.DatapanelIndicatorFont) = New Font("Tahoma", 7, FontStyle.Regular)
+		fontTable(AppFonts.DatapanelFrequencyFont) = New Font("Digital-7", 32, FontStyle.Bold)
+		fontTable(AppFonts.DatapanelStationnameFont) = New Font("Digital-7", 18, FontStyle.Bold)
+		fontTable(AppFonts.DatapanelRdstextFont) = New Font("Tahoma", 7, FontStyle.Regular)
+		fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont) = New Font("Tahoma", 9, FontStyle.Regular)
+		fontTable(AppFonts.DatapanelPresetbuttonFrequencyHighlightFont) = New Font("Tahoma", 9, FontStyle.Bold)
+		fontTable(AppFonts.DatapanelPresetbuttonStationnameFont) = New Font("Tahoma", 6, FontStyle.Regular)
+		fontTable(AppFonts.DatapanelPresetbuttonStationnameHighlightFont) = New Font("Tahoma", 6, FontStyle.Regular)
+		fontTable(AppFonts.BatteryStatusFont) = New Font("Tahoma", 7, FontStyle.Regular)
 
 		' When the file does not exist, only the default fonts are set. The wallpaper and button
 		' images keep their current values.
@@ -183,134 +183,134 @@ Partial Public Class PowerRadio
 							BgImgName = filenames(filenames.Length - 1)
 						Case "DatapanelColor"
 							'DatapanelColor
-							coltable(0) = tempcolor
+							coltable(AppColors.DatapanelColor) = tempcolor
 						Case "DatapanelIndicatorColor"
 							'DatapanelIndicatorColor
-							coltable(1) = tempcolor
+							coltable(AppColors.DatapanelIndicatorColor) = tempcolor
 						Case "DatapanelIndicatorHighlightColor"
 							'DatapanelIndicatorHighlightColor
-							coltable(2) = tempcolor
+							coltable(AppColors.DatapanelIndicatorHighlightColor) = tempcolor
 						Case "DatapanelIndicatorFont"
 							'DatapanelIndicatorFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							' GetFont returns Nothing for a value with fewer than two comma
 							' fields, and then the default font stays.
 							If tempfont IsNot Nothing Then
-								fontTable(0) = tempfont
+								fontTable(AppFonts.DatapanelIndicatorFont) = tempfont
 							End If
 						Case "DatapanelTAHighlightColor"
 							'DatapanelTAHighlightColor
-							coltable(3) = tempcolor
+							coltable(AppColors.DatapanelTAHighlightColor) = tempcolor
 						Case "DatapanelFrequencyColor"
 							'DatapanelFrequencyColor
-							coltable(4) = tempcolor
+							coltable(AppColors.DatapanelFrequencyColor) = tempcolor
 						Case "DatapanelFrequencyHighlightColor"
 							'DatapanelFrequencyHighlightColor
-							coltable(5) = tempcolor
+							coltable(AppColors.DatapanelFrequencyHighlightColor) = tempcolor
 						Case "DatapanelFrequencyFont"
 							'DatapanelFrequencyFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(1) = tempfont
+								fontTable(AppFonts.DatapanelFrequencyFont) = tempfont
 							End If
 						Case "DatapanelStationnameColor"
 							'DatapanelStationnameColor
-							coltable(6) = tempcolor
+							coltable(AppColors.DatapanelStationnameColor) = tempcolor
 						Case "DatapanelStationnameHighlightColor"
 							'DatapanelStationnameHighlightColor
-							coltable(7) = tempcolor
+							coltable(AppColors.DatapanelStationnameHighlightColor) = tempcolor
 						Case "DatapanelStationnameFont"
 							'DatapanelStationnameFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(2) = tempfont
+								fontTable(AppFonts.DatapanelStationnameFont) = tempfont
 							End If
 						Case "DatapanelVolumebarsColor"
 							'DatapanelVolumebarsColor
-							coltable(8) = tempcolor
+							coltable(AppColors.DatapanelVolumebarsColor) = tempcolor
 						Case "DatapanelVolumebarsHighlightColor"
 							'DatapanelVolumebarsHighlightColor
-							coltable(9) = tempcolor
+							coltable(AppColors.DatapanelVolumebarsHighlightColor) = tempcolor
 						Case "DatapanelRSSIbarsColor"
 							'DatapanelRSSIbarsColor
-							coltable(10) = tempcolor
+							coltable(AppColors.DatapanelRSSIbarsColor) = tempcolor
 						Case "DatapanelRSSIbarsHighlightColor"
 							'DatapanelRSSIbarsHighlightColor
-							coltable(11) = tempcolor
+							coltable(AppColors.DatapanelRSSIbarsHighlightColor) = tempcolor
 						Case "DatapanelRdstextColor"
 							'DatapanelRdstextColor
-							coltable(12) = tempcolor
+							coltable(AppColors.DatapanelRdstextColor) = tempcolor
 						Case "DatapanelRdstextFont"
 							'DatapanelRdstextFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(3) = tempfont
+								fontTable(AppFonts.DatapanelRdstextFont) = tempfont
 							End If
 						Case "DatapanelSleeptimerColor"
 							'DatapanelSleeptimerColor
-							coltable(13) = tempcolor
+							coltable(AppColors.DatapanelSleeptimerColor) = tempcolor
 						Case "DatapanelPresetbuttonBackColor"
 							'DatapanelPresetbuttonBackColor
-							coltable(14) = tempcolor
+							coltable(AppColors.DatapanelPresetButtonBackColor) = tempcolor
 						Case "DatapanelPresetbuttonFrequencyColor"
 							'DatapanelPresetbuttonFrequencyColor
-							coltable(15) = tempcolor
+							coltable(AppColors.DatapanelPresetButtonFrequencyColor) = tempcolor
 						Case "DatapanelPresetbuttonFrequencyHighlightColor"
 							'DatapanelPresetbuttonFrequencyHighlightColor
-							coltable(16) = tempcolor
+							coltable(AppColors.DatapanelPresetButtonFrequencyHighlightColor) = tempcolor
 						Case "DatapanelPresetbuttonFrequencyFont"
 							'DatapanelPresetbuttonFrequencyFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(4) = tempfont
+								fontTable(AppFonts.DatapanelPresetbuttonFrequencyFont) = tempfont
 							End If
 						Case "DatapanelPresetbuttonFrequencyHighlightFont"
 							'DatapanelPresetbuttonFrequencyHighlightFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(5) = tempfont
+								fontTable(AppFonts.DatapanelPresetbuttonFrequencyHighlightFont) = tempfont
 							End If
 						Case "DatapanelPresetbuttonStationnameColor"
 							'DatapanelPresetbuttonStationnameColor
-							coltable(17) = tempcolor
+							coltable(AppColors.DatapanelPresetButtonStationnameColor) = tempcolor
 						Case "DatapanelPresetbuttonStationnameHighlightColor"
 							'DatapanelPresetbuttonStationnameHighlightColor
-							coltable(18) = tempcolor
+							coltable(AppColors.DatapanelPresetButtonStationnameHighlightColor) = tempcolor
 						Case "DatapanelPresetbuttonStationnameFont"
 							'DatapanelPresetbuttonStationnameFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(6) = tempfont
+								fontTable(AppFonts.DatapanelPresetbuttonStationnameFont) = tempfont
 							End If
 						Case "DatapanelPresetbuttonStationnameHighlightFont"
 							'DatapanelPresetbuttonStationnameHighlightFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(7) = tempfont
+								fontTable(AppFonts.DatapanelPresetbuttonStationnameHighlightFont) = tempfont
 							End If
 						Case "DatapanelTPEonColor"
 							'DatapanelTPEonColor
-							coltable(19) = tempcolor
+							coltable(AppColors.DatapanelTPEonColor) = tempcolor
 						Case "ControlpanelColor"
 							'ControlpanelColor
-							coltable(20) = tempcolor
+							coltable(AppColors.ControlpanelColor) = tempcolor
 						Case "ControlpanelButtonBackColor"
 							'ControlpanelButtonBackColor
-							coltable(21) = tempcolor
+							coltable(AppColors.ControlpanelButtonBackColor) = tempcolor
 						Case "ControlpanelButtonColor"
 							'ControlpanelButtonColor
-							coltable(22) = tempcolor
+							coltable(AppColors.ControlpanelButtonColor) = tempcolor
 						Case "ControlpanelButtonHighlightColor"
 							'ControlpanelButtonHighlightColor
-							coltable(23) = tempcolor
+							coltable(AppColors.ControlpanelButtonHighlightColor) = tempcolor
 						Case "BatteryStatusColor"
 							'BatteryStatusColor
-							coltable(24) = tempcolor
+							coltable(AppColors.BatteryStatusColor) = tempcolor
 						Case "BatteryStatusFont"
 							'BatteryStatusFont
 							Dim tempfont As Object = GetFont(linesplit(1))
 							If tempfont IsNot Nothing Then
-								fontTable(8) = tempfont
+								fontTable(AppFonts.BatteryStatusFont) = tempfont
 							End If
 					End Select
 				End If

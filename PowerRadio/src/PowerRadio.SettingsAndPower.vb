@@ -147,10 +147,8 @@ Partial Public Class PowerRadio
 
         Select Case msg
             Case Is <> 0
-                ' POWER_STATE_IDLE, POWER_STATE_ON, POWER_STATE_AUTO_OFF_MODE
-                Dim IsIdle As Boolean = CType(IIf((flgs And &H100000) > 0, True, False), Boolean)
-                Dim IsOn As Boolean = CType(IIf((flgs And &H10000) > 0, True, False), Boolean)
-                Dim IsAutoOff As Boolean = CType(IIf((flgs And &H2000000) > 0, True, False), Boolean)
+                ' POWER_STATE_ON
+                Dim IsOn As Boolean = (flgs And TControls.TPlatform.PowerState.On) > 0
 
                 ' Timer and RDS events are restarted only when the timer is stopped, so repeated
                 ' On notices do nothing. The tick count saved in i is compared later after a
@@ -159,14 +157,14 @@ Partial Public Class PowerRadio
                     If loglevel And 1 Then LogWrite("enable background proc")
                     tmr.Enabled = True
                     mPowerRadio.RdsEnableEvents(1)
-                    PRCallback(89)
+                    PRCallback(PRCallbackReason.FreqRefresh)
                     i = System.Environment.TickCount
                 ElseIf (IsOn = False And tmr.Enabled = True) Then
                     If loglevel And 1 Then LogWrite("disable background proc")
                     mPowerRadio.RdsEnableEvents(0)
                     tmr.Enabled = False
                     ' POWER_STATE_SUSPEND
-                    ret = TControls.TPlatform.SetSystemPowerState(Nothing, &H200000, 0)
+                    ret = TControls.TPlatform.SetSystemPowerState(Nothing, TControls.TPlatform.PowerState.Suspend, 0)
                 End If
 
             Case Else
@@ -335,7 +333,7 @@ Partial Public Class PowerRadio
                     mPowerRadio.RdsEnableEvents(0)
                     tmr.Enabled = False
                     ' POWER_STATE_SUSPEND
-                    ret = TControls.TPlatform.SetSystemPowerState(Nothing, &H200000, 0)
+                    ret = TControls.TPlatform.SetSystemPowerState(Nothing, TControls.TPlatform.PowerState.Suspend, 0)
                 End If
 
         End Select

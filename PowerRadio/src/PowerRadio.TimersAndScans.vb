@@ -38,9 +38,9 @@ Partial Public Class PowerRadio
                 UpdateRSSIbars()
                 If TextBox.Visible Then SetSipIcon(TPlatform.SIPINFO_STATE.SIPSTATE_VISIBLE)
 
-                ' Reloading 5 runs the volume, RSSI, squelch, AF and battery checks on every fifth
-                ' tick.
-                CtlUpdateCtr = 5
+                ' Reloading CTLUPDATEINTERVAL (5) runs the volume, RSSI, squelch, AF and battery
+                ' checks on every fifth tick.
+                CtlUpdateCtr = CTLUPDATEINTERVAL
                 FMGetProp(hFM, FMPropID.FMPROP_RSSI, eb)
                 ' Scales RSSI to 0..15; e.g. 30 with a MaxRSSI of 60 gives 7. Squelch and AF
                 ' levels use this scale.
@@ -289,10 +289,10 @@ Partial Public Class PowerRadio
 
         If fspending > 0 Then
             vltr = FMbands(g_Band)
-            ' fspending starts at 2. Each reason 82 lowers it by 1, or by 2 when the tune step is
-            ' 100, so with that step the first 82 ends the scan. Otherwise the seek restarts once
-            ' just above vltr(0).
-            If reason = 82 Then
+            ' fspending starts at 2. Each FreqChangedWithFail lowers it by 1, or by 2 when the tune
+            ' step is 100, so with that step the first one ends the scan. Otherwise the seek restarts
+            ' once just above vltr(0).
+            If reason = PRCallbackReason.FreqChangedWithFail Then
                 fspending -= 1
                 If g_TuneStep = 100 Then
                     fspending -= 1
@@ -342,7 +342,7 @@ Partial Public Class PowerRadio
                     ' The scan used tmr2; a running sleep timer gets it back.
                     If SleepTimer > 0 Then Me.Tag = "SLEEPTIMER" : tmr2.Enabled = True
                 End If
-            ElseIf reason = 81 Then
+            ElseIf reason = PRCallbackReason.FreqChanged Then
                 pTable.SetFrequency(f, g_frequency)
                 Dim I As Integer
                 ' With 6 buttons per bank, preset 14 is bank 2, button 2. Entering a new bank
@@ -373,11 +373,11 @@ Partial Public Class PowerRadio
                 f = pTable.GetEmptyPreset
                 fmpending = True
                 ret = FMSeek(hFM, FMSeekCmd.FMSeek_Forward)
-            ElseIf reason = 80 Then
+            ElseIf reason = PRCallbackReason.FreqTuned Then
 
-            ElseIf reason = 20 Then
-                ' Reason 20 waits for the station name: frequency.Tag counts down ScanWaitTimeout
-                ' seconds in tmr2 before the scan goes on.
+            ElseIf reason = PRCallbackReason.ProgRefAvail Then
+                ' ProgRefAvail waits for the station name: frequency.Tag counts down
+                ' ScanWaitTimeout seconds in tmr2 before the scan goes on.
                 Me.Tag = "SCANWAITPSNAME"
                 frequency.Tag = ScanWaitTimeout
                 tmr2.Interval = 1000
@@ -445,7 +445,7 @@ Partial Public Class PowerRadio
             vltr = FMbands(g_Band)
             fmpending = True
             ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, vltr(1))
-            ' Allows two passes before the scan ends (see reason 82). Nonzero fspending also marks
+            ' Allows two passes before the scan ends (see FreqChangedWithFail). Nonzero fspending also marks
             ' a scan in progress for the timers and preset buttons.
             fspending = 2
             f = pTable.GetEmptyPreset
@@ -463,7 +463,7 @@ Partial Public Class PowerRadio
         Select Case why
             Case 0, 1
                 PSname.Text = "AF SCAN"
-                PSname.ForeColor = coltable(7)
+                PSname.ForeColor = coltable(AppColors.DatapanelStationnameHighlightColor)
                 ' The scan walks a copy, so AFtempidx is always checked against the copy's length.
                 AFtmp = AFtable.Clone
                 If AFtmp Is Nothing Then
@@ -496,9 +496,9 @@ Partial Public Class PowerRadio
                     AFtempidx += 1
                 End While
                 dobreak = True
-            ' Reason 80 follows each tuned alternative. Its RSSI is recorded, then the next
+            ' FreqTuned follows each tuned alternative. Its RSSI is recorded, then the next
             ' nonzero entry is tuned; zero entries are skipped.
-            Case 80
+            Case PRCallbackReason.FreqTuned
                 FMGetProp(hFM, FMPropID.FMPROP_RSSI, I)
                 If loglevel And 1 Then logWrite("SCANAF: f=" & g_frequency & " rssihw=" & I)
                 AFdata.Add(New Integer() {g_frequency, I})
@@ -520,7 +520,7 @@ Partial Public Class PowerRadio
 
         If dobreak Then
             PSname.Text = "--------"
-            PSname.ForeColor = coltable(6)
+            PSname.ForeColor = coltable(AppColors.DatapanelStationnameColor)
             vl = FindControl("omenui")
             vl.IImage2 = omenuImg(0)
 
