@@ -45,9 +45,6 @@ Partial Public Class PowerRadio
 
     Private Sub CtxMenu_SortPresets_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CtxMenu_SortPresets.Click
 
-        Dim myIC As PresetComparer
-
-        myIC = New PresetComparer()
         ' Remove the highlight and forget lastPreset before sorting. After the sort the old index
         ' would point at a different preset.
         PresetsUpdate(PresetsUpdateFunction.RemoveHighlight, -1)
@@ -293,15 +290,15 @@ Partial Public Class PowerRadio
 
     Private Sub SetScreenVars()
 
-        Dim ReturnValue As String
+        Dim screenSize As String
         Dim h, w As Integer
 
         w = Screen.PrimaryScreen.Bounds.Width
         h = Screen.PrimaryScreen.Bounds.Height
         ' The key is "WxH". Both orientations of each size are listed, and h > w decides portrait.
-        ReturnValue = w.ToString + "x" + h.ToString
+        screenSize = w.ToString + "x" + h.ToString
 
-        Select Case ReturnValue
+        Select Case screenSize
 
             Case "480x800", "800x480"
                 ScaleFactor = 1
@@ -438,7 +435,7 @@ Partial Public Class PowerRadio
 
             Case Else
                 ' Any size not listed ends the application.
-                MsgBox("sorry ... screen resolution " & ReturnValue & " not supported.", MsgBoxStyle.Critical)
+                MsgBox("sorry ... screen resolution " & screenSize & " not supported.", MsgBoxStyle.Critical)
                 Application.Exit()
 
         End Select

@@ -5,10 +5,6 @@ Imports TControls
 Partial Public Class PowerRadio
     Inherits TControls.TForm
 
-#Region "Text labels"
-
-#End Region
-
 #Region "Graphics and controls"
     ''' <summary>
     ''' Applies the current theme to the display. Each setting runs inside SuspendPaint = True and

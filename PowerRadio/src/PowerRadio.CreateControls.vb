@@ -9,17 +9,9 @@ Imports TControls
 Partial Public Class PowerRadio
     Inherits TForm
 
-#Region " DECLARATIONS "
-#Region " WinForms Designer Generated "
-#End Region
-
-    ' Orientation
-
-#End Region
-
-#Region " new Form2 functions "
+#Region " preset buttons and display controls "
     Sub CreatePresetButton(ByVal nr As Integer, Optional ByVal validbutton As Boolean = False, Optional ByVal imagepath As String = "")
-        Dim IsVisible As Boolean = False
+        Dim wasSuspended As Boolean = False
 
         ' Command button for preset ...
         Dim pic As TPictureBox = Nothing
@@ -29,7 +21,7 @@ Partial Public Class PowerRadio
             ' The caller's render state is saved and restored at the end, so updating an existing
             ' button does not change whether it is drawn. A new button leaves this at False and
             ' ends unsuspended.
-            IsVisible = pic.SuspendRender
+            wasSuspended = pic.SuspendRender
             pic.SuspendRender = True
 
             pic.Text = Nothing
@@ -171,7 +163,7 @@ Partial Public Class PowerRadio
             pic.BringToFront()
         End If
 
-        pic.SuspendRender = IsVisible
+        pic.SuspendRender = wasSuspended
 
     End Sub
     Private Sub SetPresetButtonPL(ByVal nr As Integer)

@@ -13,8 +13,6 @@ Partial Public Class PowerRadio
 
 #Region "Form Variables"
 
-    'Icons
-
     'Context menu items
     Dim WithEvents CtxMenu_ClearSleepTimer As MenuItem
     Dim WithEvents CtxMenu_SetWakeupTimer As MenuItem
@@ -35,7 +33,6 @@ Partial Public Class PowerRadio
     Dim WithEvents tmr2 As System.Windows.Forms.Timer
     Dim WithEvents tmrp As System.Windows.Forms.Timer
 #End Region
-    Dim FMbandw As Array
     Private Sub PowerRadio_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
 
         SetSipIcon(SIPINFO_STATE.SIP_STATE_INACTIVE)

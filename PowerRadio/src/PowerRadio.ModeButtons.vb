@@ -20,7 +20,6 @@ Partial Public Class PowerRadio
 
 #Region " Variables "
 
-    Private d As Integer
     Private i As Integer
 
 #End Region
@@ -32,8 +31,6 @@ Partial Public Class PowerRadio
     ''' </summary>
     Private Sub CreateModeButton(ByVal ctlname As String, ByRef imgarr() As Microsoft.Drawing.IImage, ByVal f1 As String, ByVal f1p As String, _
     Optional ByVal f2 As String = Nothing, Optional ByVal f2p As String = Nothing)
-        Const dGap As Integer = 0
-        Dim fPressed As Boolean = False
         Dim pControl_i As TControls.TPictureBox
 
         'init array
@@ -78,8 +75,6 @@ Partial Public Class PowerRadio
             pControl_i.IImage2Alignment = TControls.TPictureBox.TAlignment.MiddleCenter
             pControl_i.BackImage = PRbackground
             pControl_i.Scale(New SizeF(ScaleFactor, ScaleFactor))
-            Dim dummy As System.Windows.Forms.Label = CType(FindControl("controlsbackground"), System.Windows.Forms.Label)
-            Dim yPos As Object = IIf(Landscape, dummy.Top + dummy.Height - 124 * ScaleFactor, dummy.Top + dummy.Height - 186 * ScaleFactor)
 
             ' Matching uses the upper-cased name, so the case of ctlname does not matter. An
             ' unknown name still gets a control with no handlers, and SetModeButtonPL reports it a
@@ -153,22 +148,22 @@ Partial Public Class PowerRadio
     ''' ScaleFactor.
     ''' </summary>
     Private Sub SetModeButtonPL(ByVal ctlname As String)
-        Dim dummy As System.Windows.Forms.Label
+        Dim controlsLabel As System.Windows.Forms.Label
         Dim yPos As Object
-        Dim xPos As Integer
+        Dim screenWidth As Integer
         Dim pControl_i As TControls.TPictureBox
 
         ' Only a width of exactly 800 gets the wide landscape layout, with more buttons on the top
         ' row. Every other landscape width uses the narrower two-row arrangement.
-        xPos = Screen.PrimaryScreen.Bounds.Width
+        screenWidth = Screen.PrimaryScreen.Bounds.Width
 
         ' controlsbackground must exist on the form. If FindControl returns Nothing, the next line
         ' throws.
-        dummy = CType(FindControl("controlsbackground"), System.Windows.Forms.Label)
+        controlsLabel = CType(FindControl("controlsbackground"), System.Windows.Forms.Label)
         ' yPos is the top row, two rows (124) above the label's bottom in landscape and three
         ' (186) in portrait. For example, portrait with Top 300, Height 180 and ScaleFactor 1.5
         ' gives 480 - 279 = 201, and the next row is 201 + 93 = 294.
-        yPos = IIf(Landscape, dummy.Top + dummy.Height - 124 * ScaleFactor, dummy.Top + dummy.Height - 186 * ScaleFactor)
+        yPos = IIf(Landscape, controlsLabel.Top + controlsLabel.Height - 124 * ScaleFactor, controlsLabel.Top + controlsLabel.Height - 186 * ScaleFactor)
 
         ' The control must already be added under ctlname & "i", or the Location assignment below
         ' throws.
@@ -179,49 +174,49 @@ Partial Public Class PowerRadio
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(195 * ScaleFactor), CInt(yPos)), New Point(CInt(3 * ScaleFactor), CInt(yPos))), _
+                                IIf(screenWidth = 800, New Point(CInt(195 * ScaleFactor), CInt(yPos)), New Point(CInt(3 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(3 * ScaleFactor), CInt(yPos))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "FDOWN"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                 IIf(xPos = 800, New Point(CInt(291 * ScaleFactor), CInt(yPos)), New Point(CInt(99 * ScaleFactor), CInt(yPos))), _
+                                 IIf(screenWidth = 800, New Point(CInt(291 * ScaleFactor), CInt(yPos)), New Point(CInt(99 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(99 * ScaleFactor), CInt(yPos))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "FUP"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(387 * ScaleFactor), CInt(yPos)), New Point(CInt(195 * ScaleFactor), CInt(yPos))), _
+                                IIf(screenWidth = 800, New Point(CInt(387 * ScaleFactor), CInt(yPos)), New Point(CInt(195 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(195 * ScaleFactor), CInt(yPos))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "FSEARCHFWD"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(483 * ScaleFactor), CInt(yPos)), New Point(CInt(291 * ScaleFactor), CInt(yPos))), _
+                                IIf(screenWidth = 800, New Point(CInt(483 * ScaleFactor), CInt(yPos)), New Point(CInt(291 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(291 * ScaleFactor), CInt(yPos))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "VOLUP"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(579 * ScaleFactor), CInt(yPos)), New Point(CInt(387 * ScaleFactor), CInt(yPos))), _
+                                IIf(screenWidth = 800, New Point(CInt(579 * ScaleFactor), CInt(yPos)), New Point(CInt(387 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(387 * ScaleFactor), CInt(yPos))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "AUDIOPATH"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(3 * ScaleFactor), CInt(yPos)), New Point(CInt(195 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
+                                IIf(screenWidth = 800, New Point(CInt(3 * ScaleFactor), CInt(yPos)), New Point(CInt(195 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
                                 New Point(CInt(3 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "AUDIOMUTE"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(99 * ScaleFactor), CInt(yPos)), New Point(CInt(291 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
+                                IIf(screenWidth = 800, New Point(CInt(99 * ScaleFactor), CInt(yPos)), New Point(CInt(291 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
                                 New Point(CInt(99 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             ' BLEND sits in the same place at every landscape width.
@@ -236,14 +231,14 @@ Partial Public Class PowerRadio
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(579 * ScaleFactor), CInt(yPos + 62 * ScaleFactor)), New Point(CInt(387 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
+                                IIf(screenWidth = 800, New Point(CInt(579 * ScaleFactor), CInt(yPos + 62 * ScaleFactor)), New Point(CInt(387 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
                                 New Point(CInt(291 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "VOLDOWN"
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(675 * ScaleFactor), CInt(yPos)), New Point(CInt(483 * ScaleFactor), CInt(yPos))), _
+                                IIf(screenWidth = 800, New Point(CInt(675 * ScaleFactor), CInt(yPos)), New Point(CInt(483 * ScaleFactor), CInt(yPos))), _
                                 New Point(CInt(387 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case "OMENU"
@@ -254,7 +249,7 @@ Partial Public Class PowerRadio
                 'change position
                 pControl_i.Location = CType( _
                                 IIf(Landscape, _
-                                IIf(xPos = 800, New Point(CInt(675 * ScaleFactor), CInt(yPos + 62 * ScaleFactor)), New Point(CInt(483 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
+                                IIf(screenWidth = 800, New Point(CInt(675 * ScaleFactor), CInt(yPos + 62 * ScaleFactor)), New Point(CInt(483 * ScaleFactor), CInt(yPos + 62 * ScaleFactor))), _
                                 New Point(CInt(387 * ScaleFactor), CInt(yPos + 124 * ScaleFactor))), System.Drawing.Point)
                 pControl_i.SuspendRender = False
             Case Else : MsgBox("CONTROL DEFINITION UNKNOWN: " & ctlname, MsgBoxStyle.Critical)

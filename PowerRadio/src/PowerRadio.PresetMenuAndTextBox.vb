@@ -16,7 +16,7 @@ Partial Public Class PowerRadio
         Dim btn As Int32 = Val(n)
 
         ' Flat preset index. For example, with 8 buttons per bank, bank 2 button 3 is slot 19.
-        Dim pt As Int32 = PresetBank * PresetButtonCount + Val(btn)
+        Dim pt As Int32 = PresetBank * PresetButtonCount + btn
         Dim p As Preset = pTable(pt)
         If p IsNot Nothing Then
             If p.Locked = True Then
@@ -451,7 +451,7 @@ Partial Public Class PowerRadio
 
     ' END: TextBox event handlers '
 
-    Private Sub CtxMenu_SetBandx(ByVal sender As Object, _
+    Private Sub CtxMenu_SetBand_Click(ByVal sender As Object, _
            ByVal e As System.EventArgs) Handles CtxMenu_SetBandCCIR.Click, CtxMenu_SetBandJPN.Click, CtxMenu_SetBandWIDEJPN.Click
         Dim itm As MenuItem = sender
         ' Matching is done on the menu text in this order. Text containing "JAPAN" selects band 1

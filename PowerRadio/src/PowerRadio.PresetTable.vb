@@ -126,7 +126,7 @@ Partial Public Class PowerRadio
 
     Enum PresetsUpdateFunction
         RemoveHighlight = 0
-        SetHightlight
+        SetHighlight
         ForceRepaint
     End Enum
 
@@ -172,7 +172,7 @@ Partial Public Class PowerRadio
         Dim name As String
         Dim t As TPlatform.SYSTEM_TIME
         name = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
-        Dim a As Integer = TPlatform.CeRunAppAtTime(name, t)
+        TPlatform.CeRunAppAtTime(name, t)
         CreateCtxWakeuptimerClear()
     End Sub
 
@@ -301,7 +301,7 @@ End Class
 Class Presets
 #Region "custom Presets code && types"
     Private lpTable() As Preset
-    ReadOnly Property n
+    ReadOnly Property Items
         Get
             Return lpTable
         End Get
@@ -517,10 +517,6 @@ Class Presets
         ReDim Preserve lpTable(lpTable.Length)
 
         For i = lpTable.Length - 1 To index + 1 Step -1
-            ' Locked presets keep their slots. Unlocked ones are taken out, sorted by
-            ' PresetComparer, then refilled from the lowest free index upward. Example: [A locked,
-            ' B 101.5, C 88.0] becomes [A, C 88.0, B 101.5], and each moved preset's Index is
-            ' rewritten to its new slot.
             lpTable(i) = lpTable(i - 1)
             If Not lpTable(i) Is Nothing Then lpTable(i).Index = i
         Next
@@ -603,6 +599,10 @@ Class Presets
     End Function
 
     Public Sub Sort()
+        ' Locked presets keep their slots. Unlocked ones are taken out, sorted by
+        ' PresetComparer, then refilled from the lowest free index upward. Example: [A locked,
+        ' B 101.5, C 88.0] becomes [A, C 88.0, B 101.5], and each moved preset's Index is
+        ' rewritten to its new slot.
         Dim s As PresetComparer
         s = New PresetComparer
         Dim PresetsToSort() As Preset = Nothing

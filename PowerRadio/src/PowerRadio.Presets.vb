@@ -291,10 +291,10 @@ Partial Public Class PowerRadio
         ' ForceRepaint repaints every button and then goes on to the highlight step.
         If (what = PresetsUpdateFunction.ForceRepaint) Then
             PresetsShow()
-            what = PresetsUpdateFunction.SetHightlight
+            what = PresetsUpdateFunction.SetHighlight
         End If
 
-        If (what = PresetsUpdateFunction.SetHightlight) Then
+        If (what = PresetsUpdateFunction.SetHighlight) Then
             Dim hl As Boolean = False
 
             ' With no PI given, the first preset whose frequency equals the current one (above 0)
@@ -595,17 +595,15 @@ Partial Public Class PowerRadio
             ' buttons give at least 4 banks.
             Dim cnt As Int32 = (pTable.Length + PresetButtonCount - 1) \ PresetButtonCount
             Dim bank As Int32
-            Dim lane As Int32
 
             If (cnt > PresetBanksCount) Then PresetBanksCount = cnt
 
-            Dim i As Object
+            Dim i As Int32
             ' The bank holding the tuned frequency is selected before painting, so PresetsShow
             ' draws the right bank.
             For i = 0 To pTable.Length - 1
                 If (pTable.GetFrequency(i) = g_frequency And (g_frequency > 0)) Then
                     bank = i \ PresetButtonCount
-                    lane = (i Mod PresetButtonCount)
 
                     lastPreset = i
                     PresetBank = bank
@@ -615,7 +613,7 @@ Partial Public Class PowerRadio
 
             'paint presets now after lastPreset was identified
             PresetsShow()
-            PresetsUpdate(PresetsUpdateFunction.SetHightlight)
+            PresetsUpdate(PresetsUpdateFunction.SetHighlight)
         End If
 
         'process after skin load

@@ -6,23 +6,6 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class PowerRadio : Inherits TForm
 
-    ' Threads
-
-
-    ' General
-
-    ' RDS specific
-
-    ' TA manager
-
-    ' Settings
-
-    ' Scanning
-
-    ' script control
-
-    ' RDS constants
-
     ''' <summary>
     ''' Driver callbacks may come from another thread; they are marshalled to the UI thread and
     ''' dropped once the form is disposed.
@@ -59,8 +42,9 @@ Partial Public Class PowerRadio : Inherits TForm
         Dim dow As Integer
         Dim tstr As String
 
-        Dim ECC_code As Integer
-        Dim EEC_code As Integer
+        Dim oda_agtc As Integer
+        Dim oda_msgbits As Integer
+        Dim oda_aid As Integer
         Dim TMC_avail As Integer
         Dim EON_avail As Integer
 
@@ -81,11 +65,11 @@ Partial Public Class PowerRadio : Inherits TForm
         Dim txt As System.Text.StringBuilder
         Dim txts As String
         Dim dotxt, donxtxt As Boolean
-        Dim dilength, dicompressed, diartificial, didynpty As Integer
+        Dim di_stereo, di_compressed, di_artificial, di_dynpty As Integer
 
         Dim eonpst As System.Text.StringBuilder
         Dim eonaflnloop As Integer
-        Dim eonpi, eonafc, eoncntloop, eonecc, eoneec, eonta, eontp, eonpty As Integer
+        Dim eonpitn, eonptytn, eontptn, eonpion, eonptyon, eontpon, eontaon As Integer
 
         Dim eextaftable As System.Text.StringBuilder
 
@@ -157,7 +141,7 @@ Partial Public Class PowerRadio : Inherits TForm
                     ScanAFcount = 0
                     CtxMenu_TuneAF.Enabled = False
                     CtxMenu_TuneAF.MenuItems.Clear()
-                    PresetsUpdate(PresetsUpdateFunction.SetHightlight, -1)
+                    PresetsUpdate(PresetsUpdateFunction.SetHighlight, -1)
                 End If
 
                 ' Zero until a PI arrives for the new frequency.
@@ -232,7 +216,7 @@ Partial Public Class PowerRadio : Inherits TForm
 
             Case PRCallbackReason.ODAappIDavail
                 If fnpending = 0 Then
-                    ret = RdsGet3A(ECC_code, EEC_code, TMC_avail)
+                    ret = RdsGet3A(oda_agtc, oda_msgbits, oda_aid)
                 End If
 
             Case PRCallbackReason.ClkTimeAvail
@@ -519,11 +503,11 @@ Partial Public Class PowerRadio : Inherits TForm
 
             Case PRCallbackReason.RdsDAavail
                 If fspending <> 0 Then Exit Sub
-                ret = RdsGetDI(didynpty, diartificial, dicompressed, dilength)
-                DIstereo.ForeColor = IIf(didynpty <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
-                DIart.ForeColor = IIf(diartificial <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
-                Me.DIcompressed.ForeColor = IIf(dicompressed <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
-                Me.DIdynPTY.ForeColor = IIf(dilength <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
+                ret = RdsGetDI(di_stereo, di_artificial, di_compressed, di_dynpty)
+                DIstereo.ForeColor = IIf(di_stereo <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
+                DIart.ForeColor = IIf(di_artificial <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
+                Me.DIcompressed.ForeColor = IIf(di_compressed <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
+                Me.DIdynPTY.ForeColor = IIf(di_dynpty <> 0, coltable(PowerRadioColorTableIndex.RDSowner), coltable(PowerRadioColorTableIndex.RDSnormal))
 
 
             Case PRCallbackReason.EONpsListAvail
@@ -532,7 +516,7 @@ Partial Public Class PowerRadio : Inherits TForm
                 ' =====  EON ps populate
                 eonpst = New System.Text.StringBuilder(20)
                 For i = 0 To AFtableRaw.Length - 1 : AFtableRaw(i) = 0 : Next
-                ret = RdsGetEONAFlist(eonpst, AFtableRaw(0), eonpi, eonta, eontp, eoncntloop, eonpty, eoneec, eonecc)
+                ret = RdsGetEONAFlist(eonpst, AFtableRaw(0), eonpitn, eonptytn, eontptn, eonpion, eonptyon, eontpon, eontaon)
                 eonaflnloop = 0
                 For i = 0 To AFtableRaw.Length - 1
                     If AFtableRaw(i) = 0 Then
@@ -541,7 +525,7 @@ Partial Public Class PowerRadio : Inherits TForm
                     End If
                 Next
 
-                If eoneec > 0 Then EONavail.ForeColor = coltable(PowerRadioColorTableIndex.EONavail)
+                If eontpon > 0 Then EONavail.ForeColor = coltable(PowerRadioColorTableIndex.EONavail)
 
             Case PRCallbackReason.EONafListAvail
                 If fspending <> 0 Then Exit Sub
@@ -551,7 +535,7 @@ Partial Public Class PowerRadio : Inherits TForm
                 If fspending <> 0 Then Exit Sub
 
                 eextaftable = New System.Text.StringBuilder(20)
-                ret = RdsGetEONAFlist(eextaftable, AFtableRaw(0), eonpi, eonta, eontp, eoncntloop, eonpty, eoneec, eonecc)
+                ret = RdsGetEONAFlist(eextaftable, AFtableRaw(0), eonpitn, eonptytn, eontptn, eonpion, eonptyon, eontpon, eontaon)
 
             Case PRCallbackReason.DbgMsgReady
 

@@ -7,16 +7,6 @@ Imports Microsoft.Win32
 Partial Public Class PowerRadio
     Inherits TControls.TForm
 
-    '==== Images ====
-
-	'== Path Definitions
-
-    'FM Global Statics
-
-    'Settings (from ini file)
-
-    'ModeButtons
-
     Private Sub PresetsSave()
 
 		'Save Presets
@@ -27,7 +17,7 @@ Partial Public Class PowerRadio
 		Dim presetItem As Preset
 		' With no presets, no Preset lines are written, but the settings below are still saved.
 		If pTable.Count > 0 Then
-			For Each presetItem In pTable.n
+			For Each presetItem In pTable.Items
 				' Empty slots are skipped, so preset numbers in the file can have gaps. The key is
 				' Index + 1, so slot 0 is saved as Preset1.
 				If Not presetItem Is Nothing Then

@@ -22,13 +22,13 @@ Partial Public Class PowerRadio
     '#### timer handler ####
     '############################################################################################################
     Private Sub tmr_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmr.Tick
-        Dim eb As Integer
+        Dim rssi As Integer
         Dim vloldwn, vlolup As Integer
 
         ' The timer stays off while the handler runs and is enabled again at the end, so slow
         ' driver calls can't stack up ticks.
         tmr.Enabled = False
-        Dim vol As TPictureBox
+        Dim muteButton As TPictureBox
 
         'update volume bars
         If (CtlUpdateCtr > 0) Then
@@ -41,16 +41,16 @@ Partial Public Class PowerRadio
                 ' Reloading CTLUPDATEINTERVAL (5) runs the volume, RSSI, squelch, AF and battery
                 ' checks on every fifth tick.
                 CtlUpdateCtr = CTLUPDATEINTERVAL
-                FMGetProp(hFM, FMPropID.FMPROP_RSSI, eb)
+                FMGetProp(hFM, FMPropID.FMPROP_RSSI, rssi)
                 ' Scales RSSI to 0..15; e.g. 30 with a MaxRSSI of 60 gives 7. Squelch and AF
                 ' levels use this scale.
-                eb = Int(15 * eb / MaxRSSI)     'normalisieren
+                rssi = Int(15 * rssi / MaxRSSI)     'normalisieren
                 ' SquelchLevel > 0 mutes below that level, < 0 mutes above its magnitude, and 0
                 ' turns squelch off. Nothing happens while a scan is pending.
                 If (SquelchLevel <> 0) And fspending = 0 Then
-                    vol = FindControl("AudioMutei")
+                    muteButton = FindControl("AudioMutei")
                     If (SquelchLevel > 0) Then
-                        If eb < SquelchLevel Then
+                        If rssi < SquelchLevel Then
                             ' Only an unmuted radio is muted here, and SquelchMute records that
                             ' squelch did it.
                             If amute = 0 Then
@@ -58,7 +58,7 @@ Partial Public Class PowerRadio
                                 SquelchMute = True
                                 FMSetProp(hFM, FMPropID.FMPROP_MUTE, 1)
                                 amute = 1
-                                vol.IImage2 = AudioMuteImg(0)
+                                muteButton.IImage2 = AudioMuteImg(0)
                             End If
                         Else
                             ' Lifts only a mute set by squelch, never one the user chose.
@@ -66,24 +66,24 @@ Partial Public Class PowerRadio
                                 SquelchMute = False
                                 FMSetProp(hFM, FMPropID.FMPROP_MUTE, 0)
                                 amute = PreviousMute
-                                vol.IImage2 = AudioMuteImg(2)
+                                muteButton.IImage2 = AudioMuteImg(2)
                             End If
                         End If
                     Else
-                        If eb > Math.Abs(SquelchLevel) Then
+                        If rssi > Math.Abs(SquelchLevel) Then
                             If amute = 0 Then
                                 PreviousMute = amute
                                 SquelchMute = True
                                 FMSetProp(hFM, FMPropID.FMPROP_MUTE, 1)
                                 amute = 1
-                                vol.IImage2 = AudioMuteImg(0)
+                                muteButton.IImage2 = AudioMuteImg(0)
                             End If
                         Else
                             If amute = 1 And SquelchMute Then
                                 SquelchMute = False
                                 FMSetProp(hFM, FMPropID.FMPROP_MUTE, 0)
                                 amute = PreviousMute
-                                vol.IImage2 = AudioMuteImg(2)
+                                muteButton.IImage2 = AudioMuteImg(2)
                             End If
                         End If
                     End If
@@ -91,7 +91,7 @@ Partial Public Class PowerRadio
 
                 ' Starts only while ScanAFcount is zero. ScanAF(0) increments it, so a weak signal
                 ' triggers one automatic scan, not one per check.
-                If eb < AutoScanAFLevel And AutoScanAFLevel > 0 And Not fmpending And fspending = 0 Then
+                If rssi < AutoScanAFLevel And AutoScanAFLevel > 0 And Not fmpending And fspending = 0 Then
                     If ScanAFcount = 0 Then
                         If Not AFtable Is Nothing Then ScanAF(0)
                     End If
@@ -223,7 +223,7 @@ Partial Public Class PowerRadio
     '#### timer2 handler ####
     '############################################################################################################
     Private Sub tmr2_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmr2.Tick
-        Dim mutectl As Control
+        Dim powerButton As Control
 
         ' Me.Tag selects which job tmr2 does.
         Select Case Me.Tag
@@ -235,9 +235,9 @@ Partial Public Class PowerRadio
                     'HIER ist eine GetTickCount-Falle
                     If Environment.TickCount > SleepTimerStart + (SleepTimer * 60000) Then
                         tmr2.Enabled = False
-                        mutectl = FindControl("pwri")
+                        powerButton = FindControl("pwri")
                         ' Expiry powers off the same way as the power button.
-                        pwr_Click(mutectl, Nothing)
+                        pwr_Click(powerButton, Nothing)
                     ElseIf ((SleepTimerStart + (SleepTimer * 60000)) - Environment.TickCount) > 60000 Then
                         ' More than a minute left shows whole minutes rounded up; e.g. 90000 ms
                         ' gives 2m.
@@ -282,35 +282,35 @@ Partial Public Class PowerRadio
     End Sub
 
     Private Sub ScanBand(ByVal reason As Object)
-        Dim vltr() As Integer
+        Dim band() As Integer
         Dim freq As Integer
 
         tmr2.Enabled = False
 
         If fspending > 0 Then
-            vltr = FMbands(g_Band)
+            band = FMbands(g_Band)
             ' fspending starts at 2. Each FreqChangedWithFail lowers it by 1, or by 2 when the tune
             ' step is 100, so with that step the first one ends the scan. Otherwise the seek restarts
-            ' once just above vltr(0).
+            ' once just above band(0).
             If reason = PRCallbackReason.FreqChangedWithFail Then
                 fspending -= 1
                 If g_TuneStep = 100 Then
                     fspending -= 1
                 End If
                 If fspending > 0 Then
-                    vltr = FMbands(g_Band)
+                    band = FMbands(g_Band)
                     fmpending = True
-                    ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, vltr(0) + g_TuneStep)
+                    ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, band(0) + g_TuneStep)
                     fmpending = True
                     ret = FMSeek(hFM, FMSeekCmd.FMSeek_Forward)
                 Else
                     fspending = 0
                     pTable.Sort()
                     fnpending = 0
-                    ' f is the next empty preset, so it equals the number of stations found. With
-                    ' 6 buttons per bank, f = 13 gives 12 \ 6 + 1 = 3 banks; f = 0 gives (-1) \ 6
+                    ' ScanPresetIndex is the next empty preset, so it equals the number of stations
+                    ' found. With 6 buttons per bank, 13 gives 12 \ 6 + 1 = 3 banks; 0 gives (-1) \ 6
                     ' + 1 = 1 bank.
-                    PresetBanksCount = ((f - 1) \ PresetButtonCount) + 1
+                    PresetBanksCount = ((ScanPresetIndex - 1) \ PresetButtonCount) + 1
                     PresetBank = 0
                     CtxMenu_SetBankCount.Text = "Number of preset banks (" & PresetBanksCount & ")"
 
@@ -322,7 +322,7 @@ Partial Public Class PowerRadio
                     If pTable(0) IsNot Nothing Then
                         fmpending = True
                         FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, pTable.GetFrequency(0))
-                        PresetsUpdate(PresetsUpdateFunction.SetHightlight, 0)
+                        PresetsUpdate(PresetsUpdateFunction.SetHighlight, 0)
                     End If
 
                     ' Undoes the mute set when the scan started.
@@ -343,12 +343,11 @@ Partial Public Class PowerRadio
                     If SleepTimer > 0 Then Me.Tag = "SLEEPTIMER" : tmr2.Enabled = True
                 End If
             ElseIf reason = PRCallbackReason.FreqChanged Then
-                pTable.SetFrequency(f, g_frequency)
-                Dim I As Integer
+                pTable.SetFrequency(ScanPresetIndex, g_frequency)
                 ' With 6 buttons per bank, preset 14 is bank 2, button 2. Entering a new bank
                 ' redraws the buttons before the new one is created.
-                Dim block As Integer = f \ PresetButtonCount          'button bank 0..
-                Dim button As Integer = f Mod PresetButtonCount       'button 0..
+                Dim block As Integer = ScanPresetIndex \ PresetButtonCount          'button bank 0..
+                Dim button As Integer = ScanPresetIndex Mod PresetButtonCount       'button 0..
 
                 'create preset buttons for stations found only
                 If block <> PresetBank Then
@@ -365,12 +364,11 @@ Partial Public Class PowerRadio
                     ' PSname.Tag flags a usable station name; without it the button shows only the
                     ' frequency.
                     If PSname.Tag Then
-                        pTable.SetStationName(f, Trim(PSname.Text))
+                        pTable.SetStationName(ScanPresetIndex, Trim(PSname.Text))
                         bi.Text2 = Trim(PSname.Text)
                     End If
                 End If
-                I = pTable.GetEmptyPreset
-                f = pTable.GetEmptyPreset
+                ScanPresetIndex = pTable.GetEmptyPreset
                 fmpending = True
                 ret = FMSeek(hFM, FMSeekCmd.FMSeek_Forward)
             ElseIf reason = PRCallbackReason.FreqTuned Then
@@ -442,13 +440,13 @@ Partial Public Class PowerRadio
             ret = FMGetProp(hFM, FMPropID.FMPROP_FREQUENCY, freq)
 
             'Set proper start on bottom
-            vltr = FMbands(g_Band)
+            band = FMbands(g_Band)
             fmpending = True
-            ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, vltr(1))
+            ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, band(1))
             ' Allows two passes before the scan ends (see FreqChangedWithFail). Nonzero fspending also marks
             ' a scan in progress for the timers and preset buttons.
             fspending = 2
-            f = pTable.GetEmptyPreset
+            ScanPresetIndex = pTable.GetEmptyPreset
             fmpending = True
             ret = FMSeek(hFM, FMSeekCmd.FMSeek_Forward)
 
@@ -458,7 +456,7 @@ Partial Public Class PowerRadio
     Private Sub ScanAF(ByVal why As Object)
         Dim dobreak As Boolean = False
         Dim I As Integer
-        Dim vl As TPictureBox
+        Dim menuButton As TPictureBox
 
         Select Case why
             Case 0, 1
@@ -474,7 +472,7 @@ Partial Public Class PowerRadio
                 If why = 0 Then
                     ScanAFcount += 1
                 End If
-                AFmaxidx = CInt(why)
+                AFscanKind = CInt(why)
                 AFtempidx = 0
                 ' A nonzero fspending keeps squelch, the automatic AF scan and the preset buttons
                 ' from acting on the interim frequencies.
@@ -521,8 +519,8 @@ Partial Public Class PowerRadio
         If dobreak Then
             PSname.Text = "--------"
             PSname.ForeColor = coltable(AppColors.DatapanelStationnameColor)
-            vl = FindControl("omenui")
-            vl.IImage2 = omenuImg(0)
+            menuButton = FindControl("omenui")
+            menuButton.IImage2 = omenuImg(0)
 
             If loglevel And 1 Then logWrite("SCANAF done.")
             If AFdata IsNot Nothing Then
@@ -533,17 +531,17 @@ Partial Public Class PowerRadio
                 ' The starting frequency competes with the RSSI read before muting. It is added
                 ' last and the comparison is strict, so on a tie an earlier alternative wins.
                 AFdata.Add(New Integer() {AForigprop, AForigpropRSSI})
-                Dim vlp = New Integer() {0, 0}
+                Dim best = New Integer() {0, 0}
                 For Each afEntry As Integer() In AFdata
-                    If vlp(1) < afEntry(1) Then
-                        vlp = afEntry
+                    If best(1) < afEntry(1) Then
+                        best = afEntry
                     End If
                 Next
                 fmpending = True
                 ' auf best Freq + origmute
-                ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, vlp(0))
+                ret = FMSetProp(hFM, FMPropID.FMPROP_FREQUENCY, best(0))
                 ret = FMSetProp(hFM, FMPropID.FMPROP_MUTE, AForigpropMute)
-                If vlp(0) = AForigprop AndAlso AFmaxidx = 1 Then
+                If best(0) = AForigprop AndAlso AFscanKind = 1 Then
                     ' The message goes through tmr2 after 500 ms instead of blocking here.
                     Me.Tag = "MSGBOXASYNC"
                     msgtxt = "already on best frequency."

@@ -202,13 +202,13 @@ Partial Public Class PowerRadio
     ' frequency, RSSI and mute to come back to, and {frequency, RSSI} per tuned alternative.
     Private AFtmp() As Integer
     Private AFtempidx As Integer
-    Private AFmaxidx As Integer
+    Private AFscanKind As Integer
     Private AForigprop As Integer
     Private AForigpropRSSI As Integer
     Private AForigpropMute As Integer
     Private AFdata As ArrayList
     ' Band scan (ScanBand): the preset slot the next station found goes to.
-    Private f As Integer
+    Private ScanPresetIndex As Integer
     Private arrVolBars() As Integer
     Private arrRssiBars() As Integer
     Private lastPreset As Integer

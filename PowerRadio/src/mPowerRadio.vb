@@ -45,7 +45,7 @@ Public Module mPowerRadio
 	Public Function RdsGetTxt(<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal txt As StringBuilder) As Integer
 	End Function
 	<System.Runtime.InteropServices.DllImport("RDSAPI2.dll", ExactSpelling:=True, SetLastError:=True)> _
-	Public Function RdsGetDI(ByRef stereo As Integer, ByRef artifificial As Integer, ByRef compressed As Integer, ByRef dynamicPTY As Integer) As Integer
+	Public Function RdsGetDI(ByRef stereo As Integer, ByRef artificial As Integer, ByRef compressed As Integer, ByRef dynamicPTY As Integer) As Integer
 	End Function
 	<System.Runtime.InteropServices.DllImport("RDSAPI2.dll", ExactSpelling:=True, SetLastError:=True)> _
 	Public Function RdsGetTA(ByRef TA As Integer) As Integer

@@ -5,13 +5,13 @@
 Public Class TForm : Inherits Form
     Public gGx As Graphics
     Public gBuf As Bitmap
-    Private prevpaint As Boolean = False
+    Private dontpaint As Boolean = False
     Public Property SuspendPaint() As Boolean
         Get
-            Return prevpaint
+            Return dontpaint
         End Get
         Set(ByVal value As Boolean)
-            prevpaint = value
+            dontpaint = value
         End Set
     End Property
 
@@ -19,13 +19,13 @@ Public Class TForm : Inherits Form
     ''' While SuspendPaint is true, both painting and background erasing are skipped.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-        If prevpaint = False Then
+        If dontpaint = False Then
             MyBase.OnPaint(e)
         End If
     End Sub
 
     Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
-        If prevpaint = False Then
+        If dontpaint = False Then
             MyBase.OnPaintBackground(e)
         End If
     End Sub

@@ -95,14 +95,12 @@ Public Class TLabel : Inherits Control
     ''' </summary>
     Private Sub Render()
         Dim gGx As Graphics
-        Dim gBuf As Bitmap
         Dim nrm As Boolean = True
 
         If Parent Is Nothing Then Exit Sub
 
         If dontrender Then Exit Sub
         gGx = (CType(Parent, TForm)).gGx
-        gBuf = (CType(Parent, TForm)).gBuf
 
         If (Not (bg Is Nothing)) Then
             If Not (bg.Image Is Nothing) Then
@@ -159,7 +157,6 @@ Public Class TLabel : Inherits Control
     ''' </summary>
     Private Function GetLocationFromContentAlignment(ByVal alignment As ContentAlignment, ByVal sizeContent As Size) As Point
         Dim pt As New Point(0, 0)
-        Dim area As New Rectangle(Left, Top, Width, Height)
         Dim PADDING As Byte = 2
 
         Select Case alignment

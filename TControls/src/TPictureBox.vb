@@ -416,7 +416,6 @@ Partial Public Class TPictureBox : Inherits PictureBox
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         Dim gBuf As Bitmap = CType(Parent, TForm).gBuf
-        Dim gGx As Graphics = CType(Parent, TForm).gGx
 
         If Not (CType(Parent, TForm).SuspendPaint) Then
             If (blitbg = False) Then
