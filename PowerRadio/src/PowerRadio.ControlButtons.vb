@@ -67,7 +67,7 @@ Partial Public Class PowerRadio
 
         Dim t As TPictureBox = sender
         Dim ctlName As String
-        Dim k() As Integer
+        Dim band() As Integer
 
         ' Control names carry one extra trailing character, so several controls share one case. An
         ' empty name makes Left throw.
@@ -96,10 +96,10 @@ Partial Public Class PowerRadio
             Case "fUp"
                 If (fspending = 0) Then
                     t.IImage2 = fUpImg(1)
-                    k = FMbands(g_Band)
-                    ' k(1) is the top of the band and the step never wraps. With k(1) = 108000,
-                    ' step 100 and frequency 107950, the press does nothing.
-                    If g_frequency + g_TuneStep <= k(1) Then
+                    band = FMbands(g_Band)
+                    ' band(1) is the top of the band and the step never wraps. With band(1) =
+                    ' 108000, step 100 and frequency 107950, the press does nothing.
+                    If g_frequency + g_TuneStep <= band(1) Then
 
                         ' g_frequency moves before the device confirms the tune, so the display
                         ' follows the press at once.
@@ -118,10 +118,10 @@ Partial Public Class PowerRadio
             Case "fDown"
                 If (fspending = 0) Then
                     t.IImage2 = fDownImg(1)
-                    k = FMbands(g_Band)
-                    ' k(0) is the bottom of the band; a step below it is ignored rather than
+                    band = FMbands(g_Band)
+                    ' band(0) is the bottom of the band; a step below it is ignored rather than
                     ' wrapped.
-                    If g_frequency - g_TuneStep >= k(0) Then
+                    If g_frequency - g_TuneStep >= band(0) Then
 
                         g_frequency = g_frequency - g_TuneStep
                         fmpending = True

@@ -11,7 +11,6 @@ Imports System
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports vb = Microsoft.VisualBasic
 
 #End Region
 

@@ -103,13 +103,13 @@ Partial Public Class PowerRadio
     ''' &amp;HFFCC9966.
     ''' </summary>
     Public Function ComplementaryColor(ByVal c As Color) As Color
-        Dim Int As Integer = c.ToArgb()
-        Int = Int And &HFFFFFF
-        Int = Int Xor &HFFFFFF
+        Dim argb As Integer = c.ToArgb()
+        argb = argb And &HFFFFFF
+        argb = argb Xor &HFFFFFF
         ' &HFF000000 is the Integer -16777216 here, so the Or only sets the alpha byte to 255.
-        Int = &HFF000000 Or Int
+        argb = &HFF000000 Or argb
 
-        Return Color.FromArgb(Int)
+        Return Color.FromArgb(argb)
     End Function
 
     ''' <summary>

@@ -238,13 +238,13 @@ Public Module mPowerRadio
 	''' <param name="param1">Parameter sent from the RDS-API.</param>
 	Public Delegate Sub RdsCallbackDelegate(ByVal param1 As Integer)
 	''' <summary>
-	''' Called then an OS notification is recieved (like Phone calls).
+	''' Called when a message arrives in the OS queue: a power change, or a headset button.
 	''' </summary>
 	Public Delegate Sub PowerNotifyDelegate(ByVal msg As TPlatform.PowerEventType, ByVal flags As TPlatform.PowerState)
 	''' <summary>
-	''' Called then an OS notification is recieved (likt Power loss).
+	''' Hands an RDS callback on to the UI thread.
 	''' </summary>
-	''' <param name="reason">The Reason code.</param>
+	''' <param name="reason">The Reason code (PRCallbackReason).</param>
 	Public Delegate Sub PRCallbackDelegate(ByVal reason As Integer)
 
 End Module
